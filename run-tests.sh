@@ -1,0 +1,9 @@
+#!/bin/sh
+# Builds both parts, their stand-ins and their tests, and runs all tests under Mono.
+# Needs a display: xvfb-run -a sh run-tests.sh
+set -e
+cd "$(dirname "$0")"
+dotnet build 001_dzHWdesktop/tests
+dotnet build 002_Telnorel/tests
+runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+MONO_IOMAP=all mono "$runner" 001_dzHWdesktop/tests/bin/Debug/net48/dzHWdesktop.Tests.dll 002_Telnorel/tests/bin/Debug/net48/Telnorel.Tests.dll -noshadow
