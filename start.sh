@@ -1,9 +1,13 @@
 #!/bin/sh
 # Builds the program and starts it in its folder, with the stand-ins of stubs/ (see README.md).
 # Needs a display: xvfb-run -a sh start.sh
+# With a positions file, the GPS receiver stand-in feeds the port COM<port> (7 unless given):
+#   sh start.sh positions.txt [port]
 set -e
 root="$(cd "$(dirname "$0")" && pwd)"
 dotnet build "$root/002_Telnorel/src"
+[ -n "$1" ] && positions="$(realpath "$1")"
 cd "$root/002_Telnorel/src/bin/Debug/net48"
+[ -n "$1" ] && python3 "$root/stubs/gps-receiver.py" . "${2:-7}" "$positions" &
 export MONO_IOMAP=all PATH="$root/stubs/bin:$PATH"
 exec mono Telnorel.exe

@@ -9,6 +9,10 @@ namespace Telnorel
 	// controls need.
 	public partial class b4p
 	{
+		// The fixes received since the last place file was saved, summed for _meanaverage.
+		double mean_lat, mean_lon, mean_alt;
+		int mean_count;
+
 		// The local zone's standard offset from UTC, in hours.
 		private string _gettimezone()
 		{
@@ -21,15 +25,126 @@ namespace Telnorel
 			return Environment.UserName;
 		}
 
-		private string _buttsetting_click() { return ""; } // gap: issue 3
-		private string _mnumetric_click() { return ""; } // gap: issue 3
-		private string _timer1_tick() { return ""; } // gap: issue 3
-		private string _signallost(string var_mode) { return "false"; } // gap: issue 3
 		private string _timer2_tick() { return ""; } // gap: issue 4
 		private string _drawcounter(string var_n) { return ""; } // gap: issue 4
-		private string _gps2date(string var_d) { return ""; } // gap: issue 4
-		private string _gps2time(string var_t) { return ""; } // gap: issue 4
 		private string _tokyo2wgs84(string var_lon, string var_lat) { return ""; } // gap: issue 4
+		// Shows the settings panel, or takes its settings, saves them to gps.ini in the order that
+		// _app_start reads them, and opens the GPS port.
+		private string _buttsetting_click()
+		{
+			try
+			{
+				if (!_pansetting.Visible)
+				{
+					_pansetting.Visible = true;
+					return "";
+				}
+				var_zt = _txtzt.Text;
+				var_sv = _cmbsv.SelectedIndex.ToString(cul);
+				var_author = _txtauthor.Text;
+				using (CStreamWriter w = new CStreamWriter(Path.Combine(b4pdir, "gps.ini"), false, System.Text.Encoding.UTF8))
+					foreach (object line in new object[] { _cmbgpsport.SelectedIndex, _cmbgpsrate.SelectedIndex, var_metric, var_zt, var_sv, var_author,
+						var_goo, _chkampm.Checked, _cmbweather.SelectedIndex, _txtdocument.Text, _chktokyo.Checked, _txtserver.Text })
+						w.WriteLine(Convert.ToString(line, cul));
+				_pansetting.Visible = false;
+				_serial1.Close();
+				_serial1.Open(_cmbgpsport.SelectedIndex + 1);
+				_timer1.Enabled = true;
+				return "";
+			}
+			catch (Exception e)
+			{
+				ShowError(e, "_buttsetting_click");
+				return "";
+			}
+		}
+
+		private string _mnumetric_click()
+		{
+			_mnumetric.Checked = true;
+			_mnuimperial.Checked = false;
+			// "0" marks metric units.
+			var_metric = "0";
+			return "";
+		}
+
+		// Hands what the port received to the decoder, and shows it in the raw view while that is open.
+		private string _timer1_tick()
+		{
+			try
+			{
+				string var_input = _serial1.InputString;
+				if (_txtgpsraw.Visible) _txtgpsraw.AppendText(var_input);
+				_gps.Decode(var_input);
+				return "";
+			}
+			catch (Exception e)
+			{
+				ShowError(e, "_timer1_tick");
+				return "";
+			}
+		}
+
+		// A fix: its position in degrees and metres, and in radians for distances and the sun.
+		private string _gps_gpsdecoded()
+		{
+			try
+			{
+				if (_gps.Quality > 0)
+				{
+					var_geo_lat = _gps.Latitude.ToString(cul);
+					var_geo_lon = _gps.Longitude.ToString(cul);
+					var_geo_alt = _gps.Altitude.ToString(cul);
+					var_new_lat = var_gb = (_gps.Latitude / double.Parse(var_rad, cul)).ToString(cul);
+					var_new_lon = var_gl = (_gps.Longitude / double.Parse(var_rad, cul)).ToString(cul);
+					mean_lat += _gps.Latitude;
+					mean_lon += _gps.Longitude;
+					mean_alt += _gps.Altitude;
+					mean_count++;
+				}
+				bool imperial = CompareEqual(var_metric, "1");
+				_lv1.Clear();
+				_lv1.AddRow("Latitude", _gps.Latitude.ToString("F5", cul) + "\u00B0");
+				_lv1.AddRow("Longitude", _gps.Longitude.ToString("F5", cul) + "\u00B0");
+				_lv1.AddRow("Altitude", imperial ? (_gps.Altitude * 3.281).ToString("F0", cul) + " ft" : _gps.Altitude.ToString("F0", cul) + " m");
+				_lv1.AddRow("Speed", imperial ? (_gps.Speed * 1.150779).ToString("F1", cul) + " mph" : (_gps.Speed * 1.852).ToString("F1", cul) + " km/h");
+				_lv1.AddRow("Course", _gps.Course.ToString("F0", cul) + "\u00B0");
+				_lv1.AddRow("Fix", var_posfix[_gps.Quality]);
+				_lv1.AddRow("Satellites", _gps.Satellites.ToString(cul));
+				_lv1.AddRow("Date", _gps2date(_gps.UTCDate));
+				_lv1.AddRow("Time", _gps2time(_gps.UTCTime));
+				return "";
+			}
+			catch (Exception e)
+			{
+				ShowError(e, "_gps_gpsdecoded");
+				return "";
+			}
+		}
+
+		// "true" when no fix has come yet or the last one has none; mode "1" tells the user.
+		private string _signallost(string var_mode)
+		{
+			if (_gps.Quality > 0) return "false";
+			if (var_mode == "1")
+				MessageBox.Show("No GPS signal. Check the GPS settings and wait for a fix.", " GPS", MessageBoxButtons.OK, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1);
+			return "true";
+		}
+
+		// "ddmmyy" to "yyyy-mm-dd".
+		private string _gps2date(string var_d)
+		{
+			if (var_d.Length < 6) return "";
+			return "20" + var_d.Substring(4, 2) + "-" + var_d.Substring(2, 2) + "-" + var_d.Substring(0, 2);
+		}
+
+		// "hhmmss[.ss]" to "hh:mm:ss".
+		private string _gps2time(string var_t)
+		{
+			if (var_t.Length < 6) return "";
+			return var_t.Substring(0, 2) + ":" + var_t.Substring(2, 2) + ":" + var_t.Substring(4, 2);
+		}
+
 		private string _registration() { return ""; } // gap: issue 5
 		private string _meanaverage() { return ""; } // gap: issue 5
 		private string _fileopenshow() { return ""; } // gap: issue 5

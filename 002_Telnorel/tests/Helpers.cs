@@ -52,5 +52,31 @@ static class Helpers
 		return seen;
 	}
 
+	// Runs the message loop until done says so, for at most ten seconds.
+	public static bool Pump(Func<bool> done)
+	{
+		for (DateTime end = DateTime.Now.AddSeconds(10); !done() && DateTime.Now < end; System.Threading.Thread.Sleep(20))
+			Application.DoEvents();
+		return done();
+	}
+
+	// A device COM<port> in the program's folder, as the GPS receiver stand-in makes it.
+	public static string Device(b4p app, int port)
+	{
+		Environment.CurrentDirectory = app.Dir();
+		string device = Path.Combine(app.Dir(), "COM" + port);
+		Delete(device);
+		System.Diagnostics.Process.Start("mkfifo", device).WaitForExit();
+		return device;
+	}
+
+	// A sentence with its checksum.
+	public static string Nmea(string body)
+	{
+		int sum = 0;
+		foreach (char c in body) sum ^= c;
+		return "$" + body + "*" + sum.ToString("X2") + "\r\n";
+	}
+
 	public static void Delete(string path) { if (File.Exists(path)) File.Delete(path); }
 }

@@ -24,6 +24,10 @@ namespace ListView
 			Control.Columns.Add(text, width, align == 1 ? HorizontalAlignment.Right : align == 2 ? HorizontalAlignment.Center : HorizontalAlignment.Left);
 		}
 
+		public void Clear() { Control.Items.Clear(); }
+
+		public void AddRow(params string[] cells) { Control.Items.Add(new ListViewItem(cells)); }
+
 		public bool FullRowSelect { get { return Control.FullRowSelect; } set { Control.FullRowSelect = value; } }
 	}
 }
