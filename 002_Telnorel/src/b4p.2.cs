@@ -513,7 +513,7 @@ namespace Telnorel
 				// ------------------------------------------------
 				_txtwptname.Text = var_value;
 				// ------------------------------------------------ if1
-				if( File.Exists(Path.Combine(b4pdir,  b4pdir + "\\tracks\\trk\\" + var_value + ".gpx")).ToString(cul).ToLower(cul) == "true" )
+				if( File.Exists(Path.Combine(b4pdir,  b4pdir + "\\tracks\\trk\\track-" + var_value + ".gpx")).ToString(cul).ToLower(cul) == "true" )
 				{
 					// ------------------------------------------------
 					MessageBox.Show("A GPX tracking file with this name already exists. It will be overwritten if you chose this file name.", " Tracking", MessageBoxButtons.OK, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1).ToString(cul);

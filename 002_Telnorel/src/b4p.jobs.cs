@@ -1,4 +1,5 @@
 using System;
+using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
 using Telnorel.EnhancedControls;
@@ -25,9 +26,6 @@ namespace Telnorel
 			return Environment.UserName;
 		}
 
-		private string _timer2_tick() { return ""; } // gap: issue 4
-		private string _drawcounter(string var_n) { return ""; } // gap: issue 4
-		private string _tokyo2wgs84(string var_lon, string var_lat) { return ""; } // gap: issue 4
 		// Shows the settings panel, or takes its settings, saves them to gps.ini in the order that
 		// _app_start reads them, and opens the GPS port.
 		private string _buttsetting_click()
@@ -143,6 +141,51 @@ namespace Telnorel
 		{
 			if (var_t.Length < 6) return "";
 			return var_t.Substring(0, 2) + ":" + var_t.Substring(2, 2) + ":" + var_t.Substring(4, 2);
+		}
+
+		// One track point: a row of the CSV and a trkpt of the track, while there is a fix.
+		private string _timer2_tick()
+		{
+			try
+			{
+				if (_signallost("0") != "false") return "";
+				var_ggb = var_geo_lat;
+				var_ggl = var_geo_lon;
+				if (_chktokyo.Checked) _tokyo2wgs84(var_ggl, var_ggb);
+				string var_time = _gps2date(_gps.UTCDate) + "T" + _gps2time(_gps.UTCTime) + "Z";
+				((StreamWriter)htStreams["c2"]).WriteLine(string.Join(",", new string[] { _gps2date(_gps.UTCDate), _gps2time(_gps.UTCTime), var_ggb, var_ggl, var_geo_alt,
+					_angdist(var_wpt_lon, var_wpt_lat, var_new_lon, var_new_lat), (_gps.Speed * 1.852).ToString("F1", cul), _gps.Course.ToString(cul), _gps.Satellites.ToString(cul) }));
+				((StreamWriter)htStreams["c4"]).WriteLine("      <trkpt lat=\"" + var_ggb + "\" lon=\"" + var_ggl + "\">\r\n        <ele>" + var_geo_alt + "</ele>\r\n        <time>" + var_time + "</time>\r\n      </trkpt>");
+				var_wpt_lat = var_new_lat;
+				var_wpt_lon = var_new_lon;
+				var_samples = (double.Parse(var_samples, cul) + 1).ToString(cul);
+				_drawcounter(var_samples);
+				return "";
+			}
+			catch (Exception e)
+			{
+				ShowError(e, "_timer2_tick");
+				return "";
+			}
+		}
+
+		// The number of track points, large, in the black box at the top of frmWaypoint.
+		private string _drawcounter(string var_n)
+		{
+			_frmwaypoint.line(_frmwaypoint.graphics, 0, 0, 240, 100, Color.Black, true, true);
+			using (Font font = new Font(FontFamily.GenericSansSerif, 48, FontStyle.Bold, GraphicsUnit.Pixel))
+				_frmwaypoint.graphics.DrawString(var_n, font, Brushes.White, new RectangleF(0, 0, 240, 100), new StringFormat { Alignment = StringAlignment.Center, LineAlignment = StringAlignment.Center });
+			_frmwaypoint.Refresh();
+			return "";
+		}
+
+		// A Tokyo datum position, in degrees, to WGS84 in var_ggl/var_ggb (the linear approximation).
+		private string _tokyo2wgs84(string var_lon, string var_lat)
+		{
+			double lon = double.Parse(var_lon, cul), lat = double.Parse(var_lat, cul);
+			var_ggb = (lat - 0.00010695 * lat + 0.000017464 * lon + 0.0046017).ToString(cul);
+			var_ggl = (lon - 0.000046038 * lat - 0.000083043 * lon + 0.010040).ToString(cul);
+			return "";
 		}
 
 		private string _registration() { return ""; } // gap: issue 5

@@ -27,7 +27,8 @@ static class Helpers
 
 	public static string Dir(this b4p app) { return app.Get<string>("b4pdir"); }
 
-	// Runs act; each message box it opens is answered with the button of that text. Returns
+	// Runs act; each message box it opens is answered with the button of that text (of one of
+	// them, in "Yes|OK"). Returns
 	// "caption: message" of each box answered (the message as Mono's box holds it).
 	public static List<string> Answering(string button, Action act)
 	{
@@ -39,7 +40,7 @@ static class Helpers
 			foreach (Form f in Application.OpenForms)
 				if (f.GetType().Name.Contains("MessageBox"))
 					foreach (Control c in f.Controls)
-						if (c is Button && c.Text == button && c.Visible)
+						if (c is Button && Array.IndexOf(button.Split('|'), c.Text) >= 0 && c.Visible)
 						{
 							seen.Add(f.Text + ": " + f.GetType().GetField("msgbox_text", Any).GetValue(f));
 							((Button)c).PerformClick();
