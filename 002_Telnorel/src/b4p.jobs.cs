@@ -188,10 +188,67 @@ namespace Telnorel
 			return "";
 		}
 
-		private string _registration() { return ""; } // gap: issue 5
-		private string _meanaverage() { return ""; } // gap: issue 5
-		private string _fileopenshow() { return ""; } // gap: issue 5
-		private string _openfiles() { return ""; } // gap: issue 5
+		// The program stays unregistered: the registration timer runs, and place files say so.
+		private string _registration()
+		{
+			_timerreg.Enabled = true;
+			return "";
+		}
+
+		// The place of a place file: the mean of the fixes since the last save, at least the current one.
+		private string _meanaverage()
+		{
+			if (mean_count == 0)
+			{
+				mean_lat = double.Parse(var_geo_lat, cul);
+				mean_lon = double.Parse(var_geo_lon, cul);
+				mean_alt = double.Parse(var_geo_alt, cul);
+				mean_count = 1;
+			}
+			var_ggb = (mean_lat / mean_count).ToString(cul);
+			var_ggl = (mean_lon / mean_count).ToString(cul);
+			var_ggh = (mean_alt / mean_count).ToString(cul);
+			mean_lat = mean_lon = mean_alt = mean_count = 0;
+			if (_chktokyo.Checked) _tokyo2wgs84(var_ggl, var_ggb);
+			return "";
+		}
+
+		// The file manager's folders: each one under documents, then the combined and track folders.
+		private string _openfiles()
+		{
+			try
+			{
+				_aldirs.Clear();
+				foreach (string var_dir in Directory.GetDirectories(Path.Combine(b4pdir, "documents")))
+					_aldirs.Add("documents\\" + Path.GetFileName(var_dir));
+				_aldirs.Sort(Other.GetComparar(1));
+				_aldirs.AddRange(new string[] { "combined", "tracks\\trk", "tracks\\wpt", "tracks\\csv" });
+				_lstdirs.Items.Clear();
+				_lstdirs.Items.AddRange(_aldirs.ToArray());
+				_lstdirs.SelectedIndex = 0;
+				return "";
+			}
+			catch (Exception e)
+			{
+				ShowError(e, "_openfiles");
+				return "";
+			}
+		}
+
+		// The chosen file's name and text.
+		private string _fileopenshow()
+		{
+			try
+			{
+				_txtfileshow.Text = var_curfile + "\r\n\r\n" + File.ReadAllText(Path.Combine(b4pdir, var_curfile));
+				return "";
+			}
+			catch (Exception e)
+			{
+				ShowError(e, "_fileopenshow");
+				return "";
+			}
+		}
 		private string _setdata(string var_html) { return ""; } // gap: issue 6
 		private string _buttweaadd_click() { return ""; } // gap: issue 6
 		private string _buttlightstart_click() { return ""; } // gap: issue 6

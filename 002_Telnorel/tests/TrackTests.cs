@@ -19,6 +19,7 @@ public class TrackTests
 	public void ATrackGivesGpxAndCsvFiles()
 	{
 		b4p app = new b4p();
+		if (Directory.Exists(Path.Combine(app.Dir(), "tracks"))) Directory.Delete(Path.Combine(app.Dir(), "tracks"), true);
 		app.Call("_app_start");
 		app.Get<Form>("_frmwaypoint").Show();
 		Fix(app, "120000.00", "0000.0000", "00000.0000", "10.0");
