@@ -6,4 +6,4 @@ cd "$(dirname "$0")"
 dotnet build 001_dzHWdesktop/tests
 dotnet build 002_Telnorel/tests
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-PATH="$PWD/stubs/bin:$PATH" MONO_IOMAP=all mono "$runner" 001_dzHWdesktop/tests/bin/Debug/net48/dzHWdesktop.Tests.dll 002_Telnorel/tests/bin/Debug/net48/Telnorel.Tests.dll -noshadow
+http_proxy=http://127.0.0.1:8765 PATH="$PWD/stubs/bin:$PATH" MONO_IOMAP=all mono "$runner" 001_dzHWdesktop/tests/bin/Debug/net48/dzHWdesktop.Tests.dll 002_Telnorel/tests/bin/Debug/net48/Telnorel.Tests.dll -noshadow

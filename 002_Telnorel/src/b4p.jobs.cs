@@ -1,6 +1,8 @@
 using System;
 using System.Drawing;
 using System.IO;
+using System.Net;
+using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using Telnorel.EnhancedControls;
 
@@ -249,10 +251,46 @@ namespace Telnorel
 				return "";
 			}
 		}
-		private string _setdata(string var_html) { return ""; } // gap: issue 6
-		private string _buttweaadd_click() { return ""; } // gap: issue 6
-		private string _buttlightstart_click() { return ""; } // gap: issue 6
-		private string _timerlightning_tick() { return ""; } // gap: issue 6
+		// A weather page as plain text, kept in lastweather.txt for the next start.
+		private string _setdata(string var_html)
+		{
+			string var_text = Regex.Replace(var_html, @"<(br|/p|/tr)\b[^>]*>", "\n", RegexOptions.IgnoreCase);
+			var_text = WebUtility.HtmlDecode(Regex.Replace(var_text, "<[^>]*>", ""));
+			var_text = string.Join("\r\n", Array.ConvertAll(var_text.Split('\n'), l => l.Trim()));
+			var_text = Regex.Replace(var_text, @"(\r\n){3,}", "\r\n\r\n").Trim();
+			using (CStreamWriter w = new CStreamWriter(Path.Combine(b4pdir, "lastweather.txt"), false, System.Text.Encoding.UTF8))
+				w.Write(var_text);
+			return var_text;
+		}
+
+		// Adds the typed location to the station list, unless it is there already, and saves it.
+		private string _buttweaadd_click()
+		{
+			string var_loc = _txtwealocation.Text.Trim();
+			if (var_loc == "" || _cmbweather.Items.Contains(var_loc)) return "";
+			_tblwea.dataTable.Rows.Add(var_loc);
+			_reloadweathercombo();
+			_cmbweather.SelectedIndex = _cmbweather.Items.IndexOf(var_loc);
+			return "";
+		}
+
+		// Lightning: from the flash, the sound covers 0.343 m a millisecond.
+		private string _buttlightstart_click()
+		{
+			var_df = "0";
+			var_sos = "0.343";
+			_buttlightstart.Enabled = false;
+			_buttlightstop.Enabled = true;
+			_timerlightning.Interval = 1000;
+			_timerlightning.Enabled = true;
+			return "";
+		}
+
+		private string _timerlightning_tick()
+		{
+			var_df = (double.Parse(var_df, cul) + System.Math.Round(double.Parse(var_sos, cul) * _timerlightning.Interval)).ToString(cul);
+			return "";
+		}
 		private string _timer5_tick() { return ""; } // gap: issue 7
 		private string _atnq(string var_x, string var_y) { return ""; } // gap: issue 7
 		private string _degreetime(string var_x) { return ""; } // gap: issue 7
