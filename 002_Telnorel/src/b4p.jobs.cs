@@ -291,12 +291,168 @@ namespace Telnorel
 			var_df = (double.Parse(var_df, cul) + System.Math.Round(double.Parse(var_sos, cul) * _timerlightning.Interval)).ToString(cul);
 			return "";
 		}
-		private string _timer5_tick() { return ""; } // gap: issue 7
-		private string _atnq(string var_x, string var_y) { return ""; } // gap: issue 7
-		private string _degreetime(string var_x) { return ""; } // gap: issue 7
-		private string _hours2hhmm(string var_x) { return ""; } // gap: issue 7
-		private string _readimages() { return ""; } // gap: issue 7
-		private string _openmoon() { return ""; } // gap: issue 7
-		private string _mnuworldupdate_click() { return ""; } // gap: issue 7
+		// The compass: the sun now, drawn as a line from the centre in its direction, with its altitude.
+		private string _timer5_tick()
+		{
+			try
+			{
+				_sunfor(_jdnow());
+				double az = double.Parse(var_s_az, cul), cx = 120, cy = 120;
+				_frmcompass.line(_frmcompass.graphics, 0, 0, 240, 240, SystemColors.Control, true, true);
+				_frmcompass.graphics.DrawEllipse(Pens.Black, 20, 20, 200, 200);
+				foreach (string var_dir in new string[] { "N", "E", "S", "W" })
+				{
+					double a = "NESW".IndexOf(var_dir) * System.Math.PI / 2;
+					_frmcompass.graphics.DrawString(var_dir, SystemFonts.DefaultFont, Brushes.Black, (float)(cx - 5 + 110 * System.Math.Sin(a)), (float)(cy - 7 - 110 * System.Math.Cos(a)));
+				}
+				_frmcompass.line(_frmcompass.graphics, (int)cx, (int)cy, (int)(cx + 95 * System.Math.Sin(az)), (int)(cy - 95 * System.Math.Cos(az)), Color.OrangeRed, false, false);
+				_frmcompass.graphics.DrawString("Sun altitude: " + (double.Parse(var_s_ho, cul) * double.Parse(var_rad, cul)).ToString("F1", cul) + "\u00B0", SystemFonts.DefaultFont, Brushes.Black, 4, 246);
+				_frmcompass.Refresh();
+				return "";
+			}
+			catch (Exception e)
+			{
+				_timer5.Enabled = false;
+				ShowError(e, "_timer5_tick");
+				return "";
+			}
+		}
+
+		private string _jdnow()
+		{
+			return (DateTime.UtcNow.ToOADate() + 2415018.5).ToString(cul);
+		}
+
+		// The sun at the Julian date var_jd, at var_gb/var_gl: var_s_az, var_s_ho, var_s_dez and var_r_sun,
+		// and today's rise, transit and set in local hours.
+		private string _sunfor(string var_jd)
+		{
+			double jd = double.Parse(var_jd, cul), tz = double.Parse(var_zt, cul) + (var_sv == "1" ? 1 : 0);
+			double noon = System.Math.Floor(jd + tz / 24 - 0.5) + 1 - tz / 24;
+			double ra = double.Parse(_sun(noon.ToString(cul)), cul), dec = double.Parse(var_s_dez, cul), lat = double.Parse(var_gb, cul);
+			double tran = 12 + 12 / System.Math.PI * System.Math.IEEERemainder(ra - double.Parse(var_sl, cul), 2 * System.Math.PI) / 1.0027379;
+			double cosh = (System.Math.Sin(-0.833 * System.Math.PI / 180) - System.Math.Sin(lat) * System.Math.Sin(dec)) / (System.Math.Cos(lat) * System.Math.Cos(dec));
+			double h = System.Math.Acos(cosh) * 12 / System.Math.PI / 1.0027379;
+			var_s_tran = _hrs(tran.ToString(cul));
+			var_s_rise = System.Math.Abs(cosh) > 1 ? "" : _hrs((tran - h).ToString(cul));
+			var_s_set = System.Math.Abs(cosh) > 1 ? "" : _hrs((tran + h).ToString(cul));
+			_azimuth(_sun(var_jd), var_s_dez);
+			var_s_az = var_az;
+			var_s_ho = var_ho;
+			return "";
+		}
+
+		// A standard low-precision sun: declination var_s_dez, distance var_r_sun in AU and the local
+		// sidereal time var_sl at var_gl; returns the right ascension, all angles in radians.
+		private string _sun(string var_jd)
+		{
+			double n = double.Parse(var_jd, cul) - 2451545.0, rad = System.Math.PI / 180;
+			double g = (357.528 + 0.9856003 * n) * rad;
+			double lambda = (280.460 + 0.9856474 * n + 1.915 * System.Math.Sin(g) + 0.020 * System.Math.Sin(2 * g)) * rad;
+			double eps = (23.439 - 0.0000004 * n) * rad;
+			var_s_dez = System.Math.Asin(System.Math.Sin(eps) * System.Math.Sin(lambda)).ToString(cul);
+			var_r_sun = (1.00014 - 0.01671 * System.Math.Cos(g) - 0.00014 * System.Math.Cos(2 * g)).ToString(cul);
+			double sl = (18.697374558 + 24.06570982441908 * n) * 15 * rad + double.Parse(var_gl, cul);
+			var_sl = (sl - 2 * System.Math.PI * System.Math.Floor(sl / (2 * System.Math.PI))).ToString(cul);
+			return _atnq((System.Math.Cos(eps) * System.Math.Sin(lambda)).ToString(cul), System.Math.Cos(lambda).ToString(cul));
+		}
+
+		// The angle in [0, 2 pi) whose sine goes with x and cosine with y.
+		private string _atnq(string var_x, string var_y)
+		{
+			double a = System.Math.Atan2(double.Parse(var_x, cul), double.Parse(var_y, cul));
+			return (a < 0 ? a + 2 * System.Math.PI : a).ToString(cul);
+		}
+
+		// "hh:mm:ss" for var_x / 2 pi of a day.
+		private string _degreetime(string var_x)
+		{
+			return TimeSpan.FromSeconds(System.Math.Round(double.Parse(var_x, cul) / (2 * System.Math.PI) * 86400)).ToString();
+		}
+
+		// "hh:mm" for var_x hours; "" for none.
+		private string _hours2hhmm(string var_x)
+		{
+			if (var_x == "") return "";
+			int m = (int)System.Math.Round(double.Parse(var_x, cul) * 60) % 1440;
+			return (m / 60).ToString("D2", cul) + ":" + (m % 60).ToString("D2", cul);
+		}
+
+		// The moon phase images, in order.
+		private string _readimages()
+		{
+			_ilphase.Clear();
+			Other.FileSearch("_ilphase", "images\\moon", "*.gif");
+			_ilphase.Sort(Other.GetComparar(1));
+			return "";
+		}
+
+		// The moon's age in days at the Julian date var_jd, from the mean lunation.
+		private string _moonage(string var_jd)
+		{
+			double age = (double.Parse(var_jd, cul) - 2451550.1) % 29.530588853;
+			return (age < 0 ? age + 29.530588853 : age).ToString(cul);
+		}
+
+		// The moon table: the next 30 days from today at local noon, and today's image.
+		private string _openmoon()
+		{
+			try
+			{
+				double tz = double.Parse(var_zt, cul) + (var_sv == "1" ? 1 : 0);
+				double noon = System.Math.Floor(double.Parse(_jdnow(), cul) + tz / 24 - 0.5) + 1 - tz / 24;
+				_lv3.Clear();
+				for (int i = 0; i < 30; i++)
+				{
+					string var_jd = (noon + i).ToString(cul);
+					double age = double.Parse(_moonage(var_jd), cul), ip = age / 29.530588853 * 2 * System.Math.PI;
+					double dp = 2 * System.Math.PI * ((noon + i - 2451562.2) / 27.55454988 % 1);
+					double dist = 60.4 - 3.3 * System.Math.Cos(dp) - 0.6 * System.Math.Cos(2 * ip - dp) - 0.5 * System.Math.Cos(2 * ip);
+					_lv3.AddRow(_jddatetime(var_jd, "2"), age.ToString("F1", cul), (age / 29.530588853 * 360).ToString("F0", cul),
+						(2 * System.Math.Atan(1737.4 / (dist * 6378.137)) * 180 / System.Math.PI * 60).ToString("F1", cul));
+				}
+				_showmoonphaseimage((double.Parse(_moonage(noon.ToString(cul)), cul) / 29.530588853 * _ilphase.Count).ToString(cul));
+				return "";
+			}
+			catch (Exception e)
+			{
+				ShowError(e, "_openmoon");
+				return "";
+			}
+		}
+
+		private string _lv3_selectionchanged()
+		{
+			if (_lv3.SelectedIndex >= 0)
+				_showmoonphaseimage((double.Parse(_lv3.GetCell(_lv3.SelectedIndex, 1), cul) / 29.530588853 * _ilphase.Count).ToString(cul));
+			return "";
+		}
+
+		// The world map, with the current position (red) and the point where the sun stands overhead (yellow).
+		private string _mnuworldupdate_click()
+		{
+			try
+			{
+				_frmworldmap.drawImage(_frmworldmap.graphics, Other.GetBitmapFromString("images\\world.jpg"), 0, 0, 240, 120);
+				double ra = double.Parse(_sun(_jdnow()), cul), gl = double.Parse(var_gl, cul);
+				double sunlon = System.Math.IEEERemainder(ra - double.Parse(var_sl, cul) + gl, 2 * System.Math.PI);
+				_mark(double.Parse(var_gb, cul), gl, Color.Red);
+				_mark(double.Parse(var_s_dez, cul), sunlon, Color.Yellow);
+				_frmworldmap.Refresh();
+				return "";
+			}
+			catch (Exception e)
+			{
+				ShowError(e, "_mnuworldupdate_click");
+				return "";
+			}
+		}
+
+		// A mark at latitude and longitude (radians) on the equirectangular world map.
+		void _mark(double lat, double lon, Color colour)
+		{
+			int x = (int)((lon + System.Math.PI) / (2 * System.Math.PI) * 240), y = (int)((System.Math.PI / 2 - lat) / System.Math.PI * 120);
+			_frmworldmap.line(_frmworldmap.graphics, x - 3, y - 3, x + 3, y + 3, colour, true, true);
+		}
 	}
 }

@@ -28,6 +28,10 @@ namespace ListView
 
 		public void AddRow(params string[] cells) { Control.Items.Add(new ListViewItem(cells)); }
 
+		public int SelectedIndex { get { return Control.SelectedIndices.Count > 0 ? Control.SelectedIndices[0] : -1; } }
+
+		public string GetCell(int row, int column) { return Control.Items[row].SubItems[column].Text; }
+
 		public bool FullRowSelect { get { return Control.FullRowSelect; } set { Control.FullRowSelect = value; } }
 	}
 }
