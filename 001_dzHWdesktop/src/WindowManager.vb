@@ -82,7 +82,7 @@ Public Class WindowManager
 #Region "proc & module tools"
     ' Get the handle of given module.
 
-    Private Declare Function dzGetModuleHandle Lib "kernel32" Alias "GetModuleHandleA" (ByVal lpModuleName As String) As IntPtr
+    Private Declare Function dzGetModuleHandle Lib "kernel32" Alias "GetModuleHandleA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpModuleName As String) As IntPtr
 
 #End Region
 
@@ -115,7 +115,7 @@ Public Class WindowManager
     Private Declare Function GetSystemPowerStatus Lib "kernel32" (ByRef ps As PowerStatus) As Boolean
 
 
-    Private Declare Function FindWindow Lib "USER32.DLL" Alias "FindWindowA" (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+    Private Declare Function FindWindow Lib "USER32.DLL" Alias "FindWindowA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpWindowName As String) As IntPtr
     Private Declare Function PostMessage Lib "USER32.DLL" Alias "PostMessageA" (ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Boolean
 
 #End Region
