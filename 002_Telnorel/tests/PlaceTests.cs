@@ -49,7 +49,7 @@ public class PlaceTests
 		Assert.Equal(new[] { " File Manager: Delete bridge.kml?" }, Helpers.Answering("Yes", delegate { app.Get<Button>("_buttfiledelete").PerformClick(); }));
 		Assert.Equal(new object[] { "tower.kml" }, files.Items.Cast<object>());
 		Assert.False(File.Exists(Path.Combine(dir, "documents/places/bridge.kml")));
-		app.Get<Button>("_buttviewge").PerformClick();
+		Assert.Empty(Helpers.Answering("OK", delegate { app.Get<Button>("_buttviewge").PerformClick(); }));
 		Assert.True(Helpers.Pump(() => File.Exists(Path.Combine(dir, "launched.txt"))));
 		Assert.Equal("googleearth.exe (1 arguments) documents\\places\\tower.kml", File.ReadAllText(Path.Combine(dir, "launched.txt")).Trim());
 	}
