@@ -323,13 +323,18 @@ namespace Telnorel
 			return (DateTime.UtcNow.ToOADate() + 2415018.5).ToString(cul);
 		}
 
+		// The Julian date of local noon (var_zt, plus an hour with var_sv 1) on the local day of var_jd.
+		private double _localnoon(string var_jd)
+		{
+			double tz = double.Parse(var_zt, cul) + (var_sv == "1" ? 1 : 0);
+			return System.Math.Floor(double.Parse(var_jd, cul) + tz / 24 - 0.5) + 1 - tz / 24;
+		}
+
 		// The sun at the Julian date var_jd, at var_gb/var_gl: var_s_az, var_s_ho, var_s_dez and var_r_sun,
 		// and today's rise, transit and set in local hours.
 		private string _sunfor(string var_jd)
 		{
-			double jd = double.Parse(var_jd, cul), tz = double.Parse(var_zt, cul) + (var_sv == "1" ? 1 : 0);
-			double noon = System.Math.Floor(jd + tz / 24 - 0.5) + 1 - tz / 24;
-			double ra = double.Parse(_sun(noon.ToString(cul)), cul), dec = double.Parse(var_s_dez, cul), lat = double.Parse(var_gb, cul);
+			double ra = double.Parse(_sun(_localnoon(var_jd).ToString(cul)), cul), dec = double.Parse(var_s_dez, cul), lat = double.Parse(var_gb, cul);
 			double tran = 12 + 12 / System.Math.PI * System.Math.IEEERemainder(ra - double.Parse(var_sl, cul), 2 * System.Math.PI) / 1.0027379;
 			double cosh = (System.Math.Sin(-0.833 * System.Math.PI / 180) - System.Math.Sin(lat) * System.Math.Sin(dec)) / (System.Math.Cos(lat) * System.Math.Cos(dec));
 			double h = System.Math.Acos(cosh) * 12 / System.Math.PI / 1.0027379;
@@ -399,8 +404,7 @@ namespace Telnorel
 		{
 			try
 			{
-				double tz = double.Parse(var_zt, cul) + (var_sv == "1" ? 1 : 0);
-				double noon = System.Math.Floor(double.Parse(_jdnow(), cul) + tz / 24 - 0.5) + 1 - tz / 24;
+				double noon = _localnoon(_jdnow());
 				_lv3.Clear();
 				for (int i = 0; i < 30; i++)
 				{
