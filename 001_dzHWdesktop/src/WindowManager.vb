@@ -182,7 +182,7 @@ Public Class WindowManager
 
     Public Function GetProcesses() As String()
         Dim pArray() As Process = Process.GetProcesses
-        Dim Process_Names(pArray.GetLength(0)) As String
+        Dim Process_Names(pArray.GetUpperBound(0)) As String
         Dim j As Integer = 0
         For Each Proce As Process In pArray
             Process_Names(j) = Proce.ProcessName

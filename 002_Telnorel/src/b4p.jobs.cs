@@ -254,7 +254,8 @@ namespace Telnorel
 		// A weather page as plain text, kept in lastweather.txt for the next start.
 		private string _setdata(string var_html)
 		{
-			string var_text = Regex.Replace(var_html, @"<(br|/p|/tr)\b[^>]*>", "\n", RegexOptions.IgnoreCase);
+			string var_text = Regex.Replace(var_html, @"</t[dh]\b[^>]*>", " ", RegexOptions.IgnoreCase);
+			var_text = Regex.Replace(var_text, @"<(br|/p|/tr)\b[^>]*>(\r?\n)?", "\n", RegexOptions.IgnoreCase);
 			var_text = WebUtility.HtmlDecode(Regex.Replace(var_text, "<[^>]*>", ""));
 			var_text = string.Join("\r\n", Array.ConvertAll(var_text.Split('\n'), l => l.Trim()));
 			var_text = Regex.Replace(var_text, @"(\r\n){3,}", "\r\n\r\n").Trim();
@@ -275,20 +276,22 @@ namespace Telnorel
 		}
 
 		// Lightning: from the flash, the sound covers 0.343 m a millisecond.
+		DateTime lightningFlash;
 		private string _buttlightstart_click()
 		{
 			var_df = "0";
 			var_sos = "0.343";
 			_buttlightstart.Enabled = false;
 			_buttlightstop.Enabled = true;
-			_timerlightning.Interval = 1000;
+			lightningFlash = DateTime.Now;
+			_timerlightning.Interval = 50;
 			_timerlightning.Enabled = true;
 			return "";
 		}
 
 		private string _timerlightning_tick()
 		{
-			var_df = (double.Parse(var_df, cul) + System.Math.Round(double.Parse(var_sos, cul) * _timerlightning.Interval)).ToString(cul);
+			var_df = System.Math.Round(double.Parse(var_sos, cul) * (DateTime.Now - lightningFlash).TotalMilliseconds).ToString(cul);
 			return "";
 		}
 		// The compass: the sun now, drawn as a line from the centre in its direction, with its altitude.
@@ -298,7 +301,7 @@ namespace Telnorel
 			{
 				_sunfor(_jdnow());
 				double az = double.Parse(var_s_az, cul), cx = 120, cy = 120;
-				_frmcompass.line(_frmcompass.graphics, 0, 0, 240, 240, SystemColors.Control, true, true);
+				_frmcompass.line(_frmcompass.graphics, 0, 0, 240, 270, SystemColors.Control, true, true);
 				_frmcompass.graphics.DrawEllipse(Pens.Black, 20, 20, 200, 200);
 				foreach (string var_dir in new string[] { "N", "E", "S", "W" })
 				{

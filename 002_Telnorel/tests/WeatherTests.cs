@@ -1,8 +1,10 @@
 using System;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net.Sockets;
+using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using Telnorel;
 using Telnorel.EnhancedControls;
@@ -26,7 +28,7 @@ public class WeatherTests
 		string pages = Path.Combine(Path.GetTempPath(), "weather-pages");
 		Directory.CreateDirectory(Path.Combine(pages, "global/stations"));
 		Directory.CreateDirectory(Path.Combine(pages, "US"));
-		File.WriteAllText(Path.Combine(pages, "global/stations/10384.html"), "<html><body><b>Berlin</b><br>Temp&nbsp;3 &deg;C</p><p>Wind</p>\n\n\n\n<table><tr><td>NW</td><td>10 &amp; gusts</td></tr></table></body></html>");
+		File.WriteAllText(Path.Combine(pages, "global/stations/10384.html"), "<html><body><b>Berlin</b><br>\nTemp&nbsp;3 &deg;C</p><p>Wind</p>\n\n\n\n<table><tr><td>NW</td><td>10 &amp; gusts</td></tr></table></body></html>");
 		File.WriteAllText(Path.Combine(pages, "US/New_York.html"), "<p>New York</p>Clear");
 		Helpers.Delete(Path.Combine(app.Dir(), "lastweather.txt"));
 		int port = new Uri(Environment.GetEnvironmentVariable("http_proxy")).Port;
@@ -39,7 +41,7 @@ public class WeatherTests
 			Assert.True(app.Get<Form>("_frmweather").Visible);
 			Assert.Equal("", app.Get<TextBox>("_txtweadata").Text);
 			Assert.Empty(Helpers.Answering("OK", delegate { Update(app, "10384"); }));
-			string berlin = "Berlin\r\nTemp\u00a03 \u00b0C\r\nWind\r\n\r\nNW10 & gusts";
+			string berlin = "Berlin\r\nTemp\u00a03 \u00b0C\r\nWind\r\n\r\nNW 10 & gusts";
 			Assert.Equal(berlin, app.Get<TextBox>("_txtweadata").Text);
 			Assert.False(app.Get<Panel>("_panwealoc").Visible);
 			Assert.Empty(Helpers.Answering("OK", delegate { Update(app, "New York"); }));
@@ -87,12 +89,17 @@ public class WeatherTests
 		b4p app = new b4p();
 		app.Call("_app_start");
 		app.Get<Form>("_frmweather").Show();
+		Stopwatch watch = Stopwatch.StartNew();
 		app.Get<Button>("_buttlightstart").PerformClick();
 		Assert.True(app.Get<Timer>("_timerlightning").Enabled && app.Get<Button>("_buttlightstop").Enabled && !app.Get<Button>("_buttlightstart").Enabled);
-		for (int i = 0; i < 3; i++) app.Call("_timerlightning_tick");
+		Helpers.Pump(delegate { return watch.ElapsedMilliseconds >= 1550; });
+		double passed = watch.Elapsed.TotalSeconds;
 		Assert.Empty(Helpers.Answering("OK", delegate { app.Get<Button>("_buttlightstop").PerformClick(); }));
-		Assert.Equal("3 sec", app.Get<CImageButton>("_imgbutttime").Text);
-		Assert.Equal("Distance: 1029 meters, 3376 feet", app.Get<CImageButton>("_imgbuttres").Text);
+		double seconds = double.Parse(app.Get<CImageButton>("_imgbutttime").Text.Replace(" sec", ""), CultureInfo.InvariantCulture);
+		Assert.InRange(seconds, passed - 0.1, passed + 0.1);
+		int metres = int.Parse(Regex.Match(app.Get<CImageButton>("_imgbuttres").Text, @"^Distance: (\d+) meters, ").Groups[1].Value);
+		Assert.InRange(metres, 343 * seconds - 35, 343 * seconds + 35);
+		Assert.EndsWith(", " + System.Math.Round(metres * 3.281) + " feet", app.Get<CImageButton>("_imgbuttres").Text);
 		Assert.False(app.Get<Timer>("_timerlightning").Enabled);
 	}
 }
