@@ -54,7 +54,7 @@ Public Class WindowManager
 #Region "get window text & class"
 
     Private Declare Function dzGetWindowText Lib "user32" Alias "GetWindowTextA" (ByVal hwnd As IntPtr, ByVal lpString As StringBuilder, ByVal cch As Integer) As Integer ' Get the text caption of given window.
-    Private Declare Function dzSetWindowText Lib "user32" Alias "SetWindowTextA" (ByVal hwnd As IntPtr, ByVal lpString As String, ByVal cch As Integer) As Integer ' Set text caption of given window.
+    Private Declare Function dzSetWindowText Lib "user32" Alias "SetWindowTextA" (ByVal hwnd As IntPtr, ByVal lpString As String) As Integer ' Set text caption of given window.
     Private Declare Function dzGetClassName Lib "user32" Alias "GetClassNameA" (ByVal hwnd As IntPtr, ByVal lpClassName As StringBuilder, ByVal nMaxCount As Integer) As Integer ' Get theclass of given window.
 
     ''' <summary>
@@ -120,7 +120,7 @@ Public Class WindowManager
 
 #End Region
 
-    Private Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As IntPtr) As Long
+    Private Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As IntPtr) As Integer
 
 #End Region
     ''' <summary>
@@ -167,14 +167,17 @@ Public Class WindowManager
 
     ''' <summary>
     ''' Names are matched without regard to case. The first match wins, and 0 means no process has
-    ''' that name. An exception from reading Handle is not caught here.
+    ''' that name. An exception from reading Handle is not caught here. The handle stays open for
+    ''' the caller once the Process object is gone.
     ''' </summary>
     Public Function GetProcessHandle(ByVal ProcessName As String) As Integer
         Dim pArray() As Process = Process.GetProcesses
         Dim Process_Names(pArray.GetLength(0)) As String
         For Each Proce As Process In pArray
             If String.Compare(Proce.ProcessName, ProcessName, True) = 0 Then
-                Return Proce.Handle.ToInt32
+                Dim hProcess As Integer = Proce.Handle.ToInt32
+                Proce.SafeHandle.SetHandleAsInvalid()
+                Return hProcess
             End If
         Next
         Return 0
@@ -264,7 +267,7 @@ Public Class WindowManager
     End Function
 
     Public Function SetWindowText(ByVal hWnd As Integer, ByVal WindowText As String) As String
-        Return dzSetWindowText(New IntPtr(hWnd), WindowText, WindowText.Length)
+        Return dzSetWindowText(New IntPtr(hWnd), WindowText)
     End Function
 
     ''' <summary>
@@ -313,7 +316,7 @@ Public Class WindowManager
         Dim zz As New RECT
         Dim dt As Integer
         dt = dzGetWindowRect(New IntPtr(hWnd), zz)
-        ReDim o(4)
+        ReDim o(3)
         o(0) = zz.Left
         o(1) = zz.Top
         o(2) = zz.Right

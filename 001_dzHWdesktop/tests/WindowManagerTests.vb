@@ -50,7 +50,7 @@ Public Class WindowManagerTests
         Using w As DesktopWindow = Open("rect test")
             Dim hWnd As Integer = wm.GetWindowHandle("NULL", "rect test")
             Assert.Equal(1, wm.SetWindowPos(hWnd, 0, 100, 50, 250, 120, 4))
-            Assert.Equal({100, 50, 350, 170}, wm.GetWindowRect(hWnd).Take(4))
+            Assert.Equal({100, 50, 350, 170}, wm.GetWindowRect(hWnd))
         End Using
     End Sub
 
@@ -66,7 +66,10 @@ Public Class WindowManagerTests
     End Sub
 
     <Fact>
-    Public Sub UnknownProcessHasNoHandleAndTicksRise()
+    Public Sub ProcessesAreListedWholeUnknownHasNoHandleAndTicksRise()
+        Dim names() As String = wm.GetProcesses()
+        Assert.Contains(Process.GetCurrentProcess().ProcessName, names)
+        Assert.DoesNotContain(Nothing, names)
         Assert.Equal(0, wm.GetProcessHandle("no-such-process"))
         Dim ticks As Integer = wm.GetTickCount()
         Threading.Thread.Sleep(100)

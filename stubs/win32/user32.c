@@ -97,7 +97,7 @@ int GetWindowTextA(unsigned long w, char *buf, int max)
 	return strlen(buf);
 }
 
-int SetWindowTextA(unsigned long w, const char *text, int length)
+int SetWindowTextA(unsigned long w, const char *text)
 {
 	XWindowAttributes a;
 	if (!attributes(w, &a)) return 0;
@@ -216,7 +216,7 @@ int PostMessageA(unsigned long w, int msg, int wparam, int lparam)
 	return !failed;
 }
 
-long SetForegroundWindow(unsigned long w)
+int SetForegroundWindow(unsigned long w)
 {
 	XWindowAttributes a;
 	if (!attributes(w, &a)) return 0;
