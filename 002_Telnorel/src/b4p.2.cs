@@ -314,7 +314,10 @@ namespace Telnorel
 				
 			}
 			catch( Exception err )
-			{ ShowError(err,"_app_start"); return "";}
+			{
+				if( htStreams.Contains("c1") ) { ((IStream)htStreams["c1"]).Close(); htStreams.Remove("c1"); }
+				ShowError(err,"_app_start"); return "";
+			}
 		}
 		
 		private string _buttweather_click()

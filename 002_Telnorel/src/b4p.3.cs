@@ -70,8 +70,8 @@ namespace Telnorel {
 				// The request happens here, so a network failure from this line on takes the retry
 				// path.
 				_response.Value = _request.GetResponse();
-				var_htmltext = _response.GetString();
-				_response.Close();
+				try { var_htmltext = _response.GetString(); }
+				finally { _response.Close(); }
 				_txtweadata.Text = _setdata(var_htmltext);
 				_imgbuttlastweather.Visible = bool.Parse("false".ToLower(cul));
 				System.Windows.Forms.Cursor.Current = bool.Parse("false".ToLower(cul)) ? System.Windows.Forms.Cursors.WaitCursor : System.Windows.Forms.Cursors.Default;
@@ -129,7 +129,7 @@ namespace Telnorel {
 				var_b = (string)(var_b + "  <time>" + _gps2date(_gps.UTCDate) + "T" + _gps2time(_gps.UTCTime) + "Z</time>" + "\r\n");
 				var_b = (string)(var_b + "</metadata>" + "\r\n");
 				var_b = (string)(var_b + "<trk>" + "\r\n");
-				var_b = (string)(var_b + "  <name>" + _txtwptname.Text + "</name>" + "\r\n");
+				var_b = (string)(var_b + "  <name>" + System.Security.SecurityElement.Escape(_txtwptname.Text) + "</name>" + "\r\n");
 				var_b = (string)(var_b + "    <trkseg>");
 				// The headers are written with append set to false, which truncates any earlier
 				// file. Each writer is closed and removed right away because the same keys are
@@ -407,7 +407,7 @@ namespace Telnorel {
 				for(__pos=(double)(__pos);__pos<=__last;__pos++,var_x=__pos.ToString(cul)) {
 					_cmbweather.Items.Add((string)_tblwea.GetCell(_tblwea.TableStyles[0].GridColumnStyles[0].MappingName, (int)(System.Convert.ToDouble(var_x, cul)), true));
 				}
-				_cmbweather.SelectedIndex = 0;
+				if(_cmbweather.Items.Count > 0) _cmbweather.SelectedIndex = 0;
 				_tblwea.SaveCSV("weather.csv", ","[0], bool.Parse("false".ToLower(cul)));
 				return "";
 			}

@@ -257,7 +257,7 @@ namespace Telnorel
 				
 				xresult = xresult + "<Document>\r\n";
 				
-				xresult = xresult + "	<name>" + _txtdocument.Text + "</name>\r\n";
+				xresult = xresult + "	<name>" + System.Security.SecurityElement.Escape(_txtdocument.Text) + "</name>\r\n";
 				
 				
 				xresult = xresult + "	<Style id=" + '"'.ToString(cul) + "sn_icon52" + '"'.ToString(cul) + ">\r\n";
@@ -344,7 +344,7 @@ namespace Telnorel
 				
 				xresult = xresult + "	<Placemark>\r\n";
 				
-				xresult = xresult + "		<name>" + _txttitle.Text + "</name>\r\n";
+				xresult = xresult + "		<name>" + System.Security.SecurityElement.Escape(_txttitle.Text) + "</name>\r\n";
 				
 				if (_txtphoto.Text != "")
 				{

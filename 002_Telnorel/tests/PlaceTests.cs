@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
+using System.Xml.Linq;
 using Telnorel;
 using Xunit;
 
@@ -30,6 +31,7 @@ public class PlaceTests
 		app.Call("_app_start");
 		app.Get<Form>("_frmgoo").Show();
 		app.Get<TextBox>("_txtdescription").Text = "line one\r\nline two";
+		app.Get<TextBox>("_txttitle").Text = "Fox & Hounds <inn>";
 		Fix(app, "3500.0000", "13900.0000");
 		Fix(app, "3500.1200", "13900.2400");
 		Save(app, "tower");
@@ -37,6 +39,7 @@ public class PlaceTests
 		Assert.Contains("<coordinates>139.002,35.001,0</coordinates>", kml);
 		Assert.Contains("line one<br />line two", kml);
 		Assert.Contains("UNREGISTERED", kml);
+		Assert.Equal("Fox & Hounds <inn>", XDocument.Parse(kml).Descendants("{http://earth.google.com/kml/2.2}Placemark").Single().Element("{http://earth.google.com/kml/2.2}name").Value);
 		Save(app, "bridge");
 		Assert.Contains("<coordinates>139.004,35.002,0</coordinates>", File.ReadAllText(Path.Combine(dir, "documents/places/bridge.kml")));
 

@@ -23,7 +23,7 @@ public class TrackTests
 		app.Call("_app_start");
 		app.Get<Form>("_frmwaypoint").Show();
 		Fix(app, "120000.00", "0000.0000", "00000.0000", "10.0");
-		app.Get<TextBox>("_txtwptname").Text = "test";
+		app.Get<TextBox>("_txtwptname").Text = "Tom & Jerry";
 		Assert.Empty(Helpers.Answering("Yes", delegate { app.Get<Button>("_buttwptactivate").PerformClick(); }));
 		Assert.True(app.Get<Timer>("_timer2").Enabled);
 		Fix(app, "120030.00", "0000.0000", "00100.0000", "20.0");
@@ -38,11 +38,11 @@ public class TrackTests
 
 		string dir = app.Dir();
 		XNamespace gpx = "http://www.topografix.com/GPX/1/1";
-		var points = XDocument.Load(Path.Combine(dir, "tracks/trk/track-test.gpx")).Descendants(gpx + "trkpt").Select(p => p.Attribute("lon").Value + " " + p.Element(gpx + "time").Value);
+		var points = XDocument.Load(Path.Combine(dir, "tracks/trk/track-Tom & Jerry.gpx")).Descendants(gpx + "trkpt").Select(p => p.Attribute("lon").Value + " " + p.Element(gpx + "time").Value);
 		Assert.Equal(new[] { "0 2026-12-16T12:00:00Z", "1 2026-12-16T12:00:30Z", "1 2026-12-16T12:01:00Z" }, points);
-		var marks = XDocument.Load(Path.Combine(dir, "tracks/wpt/waypoint-test.gpx")).Descendants("wpt").Select(w => w.Element("name").Value + " " + w.Attribute("lat").Value);
+		var marks = XDocument.Load(Path.Combine(dir, "tracks/wpt/waypoint-Tom & Jerry.gpx")).Descendants("wpt").Select(w => w.Element("name").Value + " " + w.Attribute("lat").Value);
 		Assert.Equal(new[] { "Start 0", "Finish 0.0166666666666667" }, marks);
-		string[] csv = File.ReadAllLines(Path.Combine(dir, "tracks/csv/test.csv"));
+		string[] csv = File.ReadAllLines(Path.Combine(dir, "tracks/csv/Tom & Jerry.csv"));
 		Assert.Equal(new[] { "Date,Time,Latitude,Longitude,Altitude,Distance,Speed,Course,#Sats",
 			"2026-12-16,12:00:00,0,0,10,0,9.3,90,6",
 			"2026-12-16,12:00:30,0,1,20,111319,9.3,90,6",

@@ -79,6 +79,9 @@ public class WeatherTests
 			Assert.Equal("10384,47662,Boston,London,New York,San Francisco", string.Join(",", app.Get<ComboBox>("_cmbweather").Items.Cast<string>()));
 			Assert.Equal("Boston", app.Get<TextBox>("_txtwealocation").Text);
 			Assert.Equal(new[] { "New York", "10384", "London", "San Francisco", "47662", "Boston" }, File.ReadAllLines(csv));
+			app.Get<CTable>("_tblwea").dataTable.Rows.Clear();
+			Assert.Empty(Helpers.Answering("OK", delegate { app.Call("_reloadweathercombo"); }));
+			Assert.Empty(File.ReadAllLines(csv));
 		}
 		finally { File.WriteAllText(csv, saved); }
 	}
