@@ -4,8 +4,8 @@
 set -e
 cd "$(dirname "$0")"
 make -C stubs/win32
-dotnet build 001_dzHWdesktop/example
-dotnet build 001_dzHWdesktop/tests
-dotnet build 002_Telnorel/tests
+dotnet build dzHWdesktop/example
+dotnet build dzHWdesktop/tests
+dotnet build Telnorel/tests
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-http_proxy=http://127.0.0.1:8765 PATH="$PWD/stubs/bin:$PATH" MONO_IOMAP=all mono "$runner" 001_dzHWdesktop/tests/bin/Debug/net48/dzHWdesktop.Tests.dll 002_Telnorel/tests/bin/Debug/net48/Telnorel.Tests.dll -noshadow -parallel none
+http_proxy=http://127.0.0.1:8765 PATH="$PWD/stubs/bin:$PATH" MONO_IOMAP=all mono "$runner" dzHWdesktop/tests/bin/Debug/net48/dzHWdesktop.Tests.dll Telnorel/tests/bin/Debug/net48/Telnorel.Tests.dll -noshadow -parallel none

@@ -6,9 +6,9 @@
 # With WEATHER_PAGES set to a folder, the weather server stand-in serves its pages as the weather site.
 set -e
 root="$(cd "$(dirname "$0")" && pwd)"
-dotnet build "$root/002_Telnorel/src"
+dotnet build "$root/Telnorel/src"
 [ -n "$1" ] && positions="$(realpath "$1")"
-cd "$root/002_Telnorel/src/bin/Debug/net48"
+cd "$root/Telnorel/src/bin/Debug/net48"
 [ -n "$1" ] && python3 "$root/stubs/gps-receiver.py" . "${2:-7}" "$positions" &
 if [ -n "$WEATHER_PAGES" ]; then
   python3 "$root/stubs/weather-server.py" 8765 "$WEATHER_PAGES" &
