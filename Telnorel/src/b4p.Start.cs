@@ -8,6 +8,7 @@ using System.IO;
 
 namespace Telnorel
 {
+	// The start, and the handlers of the sun, weather, place, track, file, raw data and calculator controls.
 	public partial class b4p  {
 
 		private string _buttcompsun_click()

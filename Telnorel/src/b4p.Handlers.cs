@@ -16,6 +16,8 @@ using Telnorel.Common;
 using Telnorel.EnhancedControls;
 
 namespace Telnorel {
+	// The handlers of the weather, track, lightning, place, file and settings controls, and the date and
+	// distance calculations.
 	public partial class b4p {
 		/// <summary>
 		/// Failures after the URL is built call this method again with the saved locals and

@@ -7,6 +7,7 @@ namespace Telnorel
 	using System.Text;
 	using Telnorel.EnhancedControls;
 	
+	// The place file's KML, the end of a track recording, the chosen file, the world map and the azimuth.
 	public partial class b4p
 	{
 		/// <summary>

@@ -8,8 +8,8 @@ using Telnorel.EnhancedControls;
 
 namespace Telnorel
 {
-	// The b4p methods that the first commit's lines call and do not hold, and the handlers that its
-	// controls need.
+	// The GPS settings, fixes and track points, the sun, the moon and the world map, and the handlers of
+	// the place, file, weather and lightning controls.
 	public partial class b4p
 	{
 		// The fixes received since the last place file was saved, summed for _meanaverage.
