@@ -223,7 +223,7 @@ namespace Telnorel
 				_aldirs.Clear();
 				foreach (string var_dir in Directory.GetDirectories(Path.Combine(b4pdir, "documents")))
 					_aldirs.Add("documents\\" + Path.GetFileName(var_dir));
-				_aldirs.Sort(Other.GetComparar(1));
+				_aldirs.Sort(Other.GetComparer(1));
 				_aldirs.AddRange(new string[] { "combined", "tracks\\trk", "tracks\\wpt", "tracks\\csv" });
 				_lstdirs.Items.Clear();
 				_lstdirs.Items.AddRange(_aldirs.ToArray());
@@ -391,7 +391,7 @@ namespace Telnorel
 		{
 			_ilphase.Clear();
 			Other.FileSearch("_ilphase", "images\\moon", "*.gif");
-			_ilphase.Sort(Other.GetComparar(1));
+			_ilphase.Sort(Other.GetComparer(1));
 			return "";
 		}
 

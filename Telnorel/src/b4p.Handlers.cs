@@ -28,7 +28,7 @@ namespace Telnorel {
 			// The four locals are restored from and saved to localVars in this order: locdir,
 			// loctext, htmltext, url. The catch block and the restore code must keep the same
 			// order.
-			string	var_locdir="", var_loctext="", var_htmltext="", var_url=""; int __e = 0;
+			string	var_locdir="", var_loctext="", var_htmltext="", var_url=""; int __retry = 0;
 			try {
 				if(err_buttweaupdate_click > 0) { 
 					var_url = localVars[3]; 
@@ -56,9 +56,9 @@ namespace Telnorel {
 					var_locdir = "/US/";
 				}
 
-				// __e is set only after the URL is built. An exception before this point skips the
+				// __retry is set only after the URL is built. An exception before this point skips the
 				// retry path and goes to ShowError.
-				var_url = "http://mobile.wunderground.com" + var_locdir + var_loctext + ".html"; __e=1;
+				var_url = "http://mobile.wunderground.com" + var_locdir + var_loctext + ".html"; __retry=1;
 				// The old entry is removed before it is added, because a Hashtable Add throws on a
 				// duplicate key.
 				htControls.Remove("_response");
@@ -80,9 +80,9 @@ namespace Telnorel {
 				return "";
 			}
 			catch(Exception __ex) {
-				if(__e > 0) {
+				if(__retry > 0) {
 					lastError = __ex;
-					err_buttweaupdate_click = __e;
+					err_buttweaupdate_click = __retry;
 					localVars = new string[]{var_locdir,var_loctext,var_htmltext,var_url};
 					return _buttweaupdate_click();
 				}
@@ -271,7 +271,7 @@ namespace Telnorel {
 				_lstfiles.Items.Clear();
 				// An empty index selects the first directory.
 				Other.FileSearch("_alfiles", _aldirs[(int)(var_index == "" ? 0d : System.Convert.ToDouble(var_index, cul))].ToString(), "*").ToString(cul);
-				_alfiles.Sort(Other.GetComparar(1));
+				_alfiles.Sort(Other.GetComparer(1));
 				var_x = "0";
 				double	__last = (double)(_alfiles.Count - 1d), __pos = System.Convert.ToDouble(var_x, cul);
 				for(__pos=(double)(__pos);__pos<=__last;__pos++,var_x=__pos.ToString(cul)) {
@@ -293,8 +293,7 @@ namespace Telnorel {
 		/// midnight. var_i is the whole day and var_m is the fraction of a day.
 		/// </summary>
 		private string _jddatetime(string var_jdt, string var_modus) {
-			// In what follows, var_mon holds the year, var_g the month and var_day the day.
-			string var_y="", var_fmt="", var_y2="", var_x="", var_d="", var_m="", var_o="", var_g="", var_h="", var_day="", var_mon="", var_i="", var_dd="";
+			string var_y="", var_fmt="", var_y2="", var_x="", var_d="", var_m="", var_o="", var_month="", var_h="", var_day="", var_year="", var_i="", var_dd="";
 			try {
 				// Worked example: 2451545.0 gives i = 2451545, x = 15, d = 2451558, y = 6715, o =
 				// 14. That yields month 1, year 2000, day 1 and a fraction of 0.5, which is 12
@@ -319,12 +318,12 @@ namespace Telnorel {
 				// When o is 13 or less the month is o - 1 and the year is y - 4716. Above 13 the
 				// month is o - 13 and the year is y - 4715.
 				if((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) <= 1.300000000000000E+01d) {
-					var_g = (string)(System.Convert.ToString((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) - 1d, cul));
-					var_mon = (string)(System.Convert.ToString((var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)) - 4.716000000000000E+03d, cul));
+					var_month = (string)(System.Convert.ToString((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) - 1d, cul));
+					var_year = (string)(System.Convert.ToString((var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)) - 4.716000000000000E+03d, cul));
 				}
 				if((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) > 1.300000000000000E+01d) {
-					var_g = (string)(System.Convert.ToString((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) - 13d, cul));
-					var_mon = (string)(System.Convert.ToString((var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)) - 4.715000000000000E+03d, cul));
+					var_month = (string)(System.Convert.ToString((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) - 13d, cul));
+					var_year = (string)(System.Convert.ToString((var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)) - 4.715000000000000E+03d, cul));
 				}
 				var_day = (string)(System.Convert.ToString(System.Math.Floor((double)(var_dd == "" ? 0d : System.Convert.ToDouble(var_dd, cul))), cul));
 				// The remaining day fraction is converted to hours for _hours2hhmm.
@@ -338,13 +337,13 @@ namespace Telnorel {
 				string __select = var_modus;
 				while(true) {
 					if(__select == "0") {
-						return var_mon + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_g == "" ? 0d : System.Convert.ToDouble(var_g, cul))).ToString(var_fmt, cul) : (var_g == "" ? 0d : System.Convert.ToDouble(var_g, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul));
+						return var_year + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString(var_fmt, cul) : (var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul));
 					}
 					if(__select == "1") {
-						return var_mon + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_g == "" ? 0d : System.Convert.ToDouble(var_g, cul))).ToString(var_fmt, cul) : (var_g == "" ? 0d : System.Convert.ToDouble(var_g, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul)) + " - " + _hours2hhmm(var_dd);
+						return var_year + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString(var_fmt, cul) : (var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul)) + " - " + _hours2hhmm(var_dd);
 					}
 					if(__select == "2") {
-						return ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_g == "" ? 0d : System.Convert.ToDouble(var_g, cul))).ToString(var_fmt, cul) : (var_g == "" ? 0d : System.Convert.ToDouble(var_g, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul));
+						return ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString(var_fmt, cul) : (var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul));
 					}
 					if(__select == "3") {
 						return _hours2hhmm(var_dd);

@@ -91,12 +91,10 @@ namespace Telnorel
 		
 		private string _app_start()
 		{
-			string var_buf7680 = "";
-			string var_bufstrahen = "";
-			string var_bufkatsev = "";
-			double var_vari = 0;
-			double var_varj = 0;
-			string var_vark = "";
+			string var_row = "";
+			double var_last = 0;
+			double var_pos = 0;
+			string var_line = "";
 
 			try{
 				// Each control is removed before being added again so that repeated start-up does
@@ -194,15 +192,15 @@ namespace Telnorel
 				// Items are read through the sorted DefaultView, so the weather combo lists
 				// stations in ascending order of the first column.
 				_tblwea.dataTable.DefaultView.Sort = _tblwea.TableStyles[0].GridColumnStyles[0].MappingName + " ASC";
-				var_bufkatsev = "0";
+				var_row = "0";
 				// Loop bound is the last row index, so an empty weather table (Count 0) gives -1
 				// and adds no items.
-				var_vari = _tblwea.dataTable.DefaultView.Count - 1.0;
-				var_varj = (var_bufkatsev == ""?0:double.Parse(var_bufkatsev, cul));
-				while( var_varj <= var_vari )
+				var_last = _tblwea.dataTable.DefaultView.Count - 1.0;
+				var_pos = (var_row == ""?0:double.Parse(var_row, cul));
+				while( var_pos <= var_last )
 				{
-					_cmbweather.Items.Add((string)_tblwea.GetCell(_tblwea.TableStyles[0].GridColumnStyles[0].MappingName, (int)(var_bufkatsev == ""?0:double.Parse(var_bufkatsev, cul)), true));
-					var_bufkatsev = (var_varj = var_varj + 1.0).ToString(cul);
+					_cmbweather.Items.Add((string)_tblwea.GetCell(_tblwea.TableStyles[0].GridColumnStyles[0].MappingName, (int)(var_row == ""?0:double.Parse(var_row, cul)), true));
+					var_row = (var_pos = var_pos + 1.0).ToString(cul);
 				}
 				// ------------------------------------------------
 				if( File.Exists(Path.Combine(b4pdir,  "gps.ini")).ToString(cul).ToLower(cul) == "true" )
@@ -216,19 +214,19 @@ namespace Telnorel
 					// A missing line becomes the text "@eof@" rather than null, so later string
 					// use does not fail on a short file; the double.Parse and bool.Parse lines
 					// still throw on a missing or non-numeric line.
-					this.var_metric = (var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark;
-					this.var_zt = (var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark;
-					this.var_sv = (var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark;
-					this.var_author = (var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark;
+					this.var_metric = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
+					this.var_zt = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
+					this.var_sv = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
+					this.var_author = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
 					_txtauthor.Text = var_author;
-					this.var_goo = (var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark;
-					_chkampm.Checked = bool.Parse(((var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark).ToLower(cul));
+					this.var_goo = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
+					_chkampm.Checked = bool.Parse(((var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line).ToLower(cul));
 					// This sets a combo index after the weather list was filled above; filling it
 					// later would leave the saved index out of range.
 					_cmbweather.SelectedIndex = (int) double.Parse(((StreamReader)htStreams["c1"]).ReadLine(), cul);
-					_txtdocument.Text = (var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark;
-					_chktokyo.Checked = bool.Parse(((var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark).ToLower(cul));
-					_txtserver.Text = (var_vark = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_vark;
+					_txtdocument.Text = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
+					_chktokyo.Checked = bool.Parse(((var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line).ToLower(cul));
+					_txtserver.Text = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
 					// ------------------------------------------------ if1
 					if( htStreams.Contains("c1") )
 					{
@@ -265,8 +263,8 @@ namespace Telnorel
 					htStreams.Add("c1", new CStreamReader(Path.Combine(b4pdir,  "origin.txt"), System.Text.Encoding.UTF8));
 					// origin.txt holds latitude on its first line and longitude on its second; a
 					// missing line is stored as "@eof@".
-					this.var_ogn_lat = (var_buf7680 = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_buf7680;
-					this.var_ogn_lon = (var_bufstrahen = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_bufstrahen;
+					this.var_ogn_lat = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
+					this.var_ogn_lon = (var_line = ((StreamReader)htStreams["c1"]).ReadLine()) == null ? "@eof@" : var_line;
 					// ------------------------------------------------ if1
 					if( htStreams.Contains("c1") )
 					{
@@ -323,7 +321,7 @@ namespace Telnorel
 		
 		private string _buttweather_click()
 		{
-			int var_bufksh = 0;
+			int var_retry = 0;
 
 			try{
 				// a second call after an error skips reloading the last weather report
@@ -335,7 +333,7 @@ namespace Telnorel
 				{
 				// Marks that the reload was attempted, so the catch block knows a retry can skip
 				// it.
-				var_bufksh = 1;
+				var_retry = 1;
 				// ------------------------------------------------
 			if( _txtweadata.Text == "" )
 			{
@@ -359,7 +357,7 @@ namespace Telnorel
 				
 			}
 			catch( Exception err )
-			{ if( var_bufksh > 0 ) {lastError = err; err_buttweather_click = var_bufksh; localVars = new string[] {}; return _buttweather_click();}  ShowError(err,"_buttweather_click"); return "";}
+			{ if( var_retry > 0 ) {lastError = err; err_buttweather_click = var_retry; localVars = new string[] {}; return _buttweather_click();}  ShowError(err,"_buttweather_click"); return "";}
 		}
 		
 		private string _txttitle_gotfocus()
