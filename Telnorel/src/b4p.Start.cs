@@ -14,8 +14,6 @@ namespace Telnorel
 		private string _buttcompsun_click()
 		{
 			string var_buf = "";
-			string var_sfuricon = "";
-			string var_sfstrformat = "";
 			
 			// _timer5 is stopped while the modal box is shown and restarted afterwards; an
 			// exception skips the restart and leaves _timer5 disabled.
@@ -23,53 +21,23 @@ namespace Telnorel
 				// ------------------------------------------------
 				_timer5.Enabled = bool.Parse("false".ToLower(cul));
 				// ------------------------------------------------
-				var_sfstrformat = "N2".ToLower(cul);
-				var_sfuricon = var_sfstrformat;
 				// asimut
-				if( var_sfuricon[ 0 ] != 'd' )
-					var_sfuricon = ((( var_s_az==""?0:double.Parse(var_s_az, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString( var_sfstrformat, cul );
-				else
-					var_sfuricon = ((int)(( var_s_az==""?0:double.Parse(var_s_az, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString( var_sfstrformat, cul );
-				var_buf = "Azimuth: " + var_sfuricon + '\u00B0'.ToString(cul) + "\r\n";
-				var_sfstrformat = "N2".ToLower(cul);
-				var_sfuricon = var_sfstrformat;
-				if( var_sfuricon[ 0 ] != 'd' )
-					var_sfuricon = ((( var_s_ho==""?0:double.Parse(var_s_ho, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString( var_sfstrformat, cul );
-				else
-					var_sfuricon = ((int)(( var_s_ho==""?0:double.Parse(var_s_ho, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString( var_sfstrformat, cul );
-				var_buf = var_buf + "Altitude: " + var_sfuricon + '\u00B0'.ToString(cul) + "\r\n";
-				var_sfstrformat = "N5".ToLower(cul);
-				var_sfuricon = var_sfstrformat;
+				var_buf = "Azimuth: " + ((( var_s_az==""?0:double.Parse(var_s_az, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString("N2", cul) + '\u00B0'.ToString(cul) + "\r\n";
+				var_buf = var_buf + "Altitude: " + ((( var_s_ho==""?0:double.Parse(var_s_ho, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString("N2", cul) + '\u00B0'.ToString(cul) + "\r\n";
 				// merhak
-				if( var_sfuricon[ 0 ] != 'd' )
-					var_sfuricon = ((var_r_sun==""?0:double.Parse(var_r_sun, cul))).ToString( var_sfstrformat, cul );
-				else
-					var_sfuricon = ((int)(var_r_sun==""?0:double.Parse(var_r_sun, cul))).ToString( var_sfstrformat, cul );
-				var_buf = var_buf + "Distance: " + var_sfuricon + " AU\r\n";
+				var_buf = var_buf + "Distance: " + ((var_r_sun==""?0:double.Parse(var_r_sun, cul))).ToString("N5", cul) + " AU\r\n";
 				var_buf = var_buf + "Max elevation: ";
 				// Maximum elevation is 90 minus the latitude plus the declination north of the
 				// equator and mirrored south of it; latitude 50 and declination 20 give 60.0.
 				if( (var_gb==""?0:double.Parse(var_gb, cul)) > 0.0 )
 				{
-					var_sfstrformat = "N1".ToLower(cul);
-					var_sfuricon = var_sfstrformat;
 					// gova maksimali
-					if( var_sfuricon[ 0 ] != 'd' )
-						var_sfuricon = ((90.0 - (var_gb==""?0:double.Parse(var_gb, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)) + (var_s_dez==""?0:double.Parse(var_s_dez, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString( var_sfstrformat, cul );
-					else
-						var_sfuricon = ((int)(90.0 - (var_gb==""?0:double.Parse(var_gb, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)) + (var_s_dez==""?0:double.Parse(var_s_dez, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString( var_sfstrformat, cul );
-					var_buf = var_buf + var_sfuricon + '\u00B0'.ToString(cul) + "\r\n";
+					var_buf = var_buf + ((90.0 - (var_gb==""?0:double.Parse(var_gb, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)) + (var_s_dez==""?0:double.Parse(var_s_dez, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString("N1", cul) + '\u00B0'.ToString(cul) + "\r\n";
 				}
 				else
 				{
-					var_sfstrformat = "N1".ToLower(cul);
-					var_sfuricon = var_sfstrformat;
 					// gova maksimali
-					if( var_sfuricon[ 0 ] != 'd' )
-						var_sfuricon = ((90.0 + (var_gb==""?0:double.Parse(var_gb, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)) - (var_s_dez==""?0:double.Parse(var_s_dez, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString( var_sfstrformat, cul );
-					else
-						var_sfuricon = ((int)(90.0 + (var_gb==""?0:double.Parse(var_gb, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)) - (var_s_dez==""?0:double.Parse(var_s_dez, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString( var_sfstrformat, cul );
-					var_buf = var_buf + var_sfuricon + '\u00B0'.ToString(cul) + "\r\n";
+					var_buf = var_buf + ((90.0 + (var_gb==""?0:double.Parse(var_gb, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)) - (var_s_dez==""?0:double.Parse(var_s_dez, cul)) * (var_rad==""?0:double.Parse(var_rad, cul)))).ToString("N1", cul) + '\u00B0'.ToString(cul) + "\r\n";
 				}
 				// Light time scales distance in AU by 173.14463348442, which is roughly the speed
 				// of light in AU per day, and by var_pi2, then passes the result to _degreetime; 1
