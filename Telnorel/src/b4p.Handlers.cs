@@ -91,7 +91,7 @@ namespace Telnorel {
 			return "";
 		}
 		private string _buttwptactivate_click() {
-			string	var_opt="", var_b=""; 
+			string	var_b=""; 
 			try {
 				// Nothing is written when the signal check reports a lost fix.
 				if(_signallost("1").ToLower(cul) == "true") {
@@ -105,10 +105,8 @@ namespace Telnorel {
 				// Only the track file is checked for an existing name. The waypoint and CSV files
 				// with the same name are overwritten without asking.
 				if(File.Exists(Path.Combine(b4pdir, b4pdir + "\\tracks\\trk\\track-" + _txtwptname.Text + ".gpx")).ToString(cul).ToLower(cul) == "true") {
-					var_opt = (string)((int)MessageBox.Show("A GPX tracking file with this name already exists. Overwrite?", " Tracking", MessageBoxButtons.YesNo, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1)).ToString(cul);
-					// "7" is the integer value of DialogResult.No. Answering No clears the name
-					// and aborts.
-					if(CompareEqual(var_opt,"7")) {
+					// Answering No clears the name and aborts.
+					if(MessageBox.Show("A GPX tracking file with this name already exists. Overwrite?", " Tracking", MessageBoxButtons.YesNo, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1) == DialogResult.No) {
 						_txtwptname.Text = "";
 						return "";
 					}

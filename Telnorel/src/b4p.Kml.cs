@@ -72,16 +72,12 @@ namespace Telnorel
 		
 		private string _buttwptstop_click ()
 		{
-			string answer = "";
 			string xresult = "";
 			
 			try
 			{
-				answer = ((int) MessageBox.Show("Stop track and waypoint recording?", " Tracks and Waypoints", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)).ToString(cul);
-				
-				// 7 is the integer value of DialogResult.No, so declining leaves recording running
-				// and the files open.
-				if (CompareEqual(answer, "7"))
+				// Declining leaves recording running and the files open.
+				if (MessageBox.Show("Stop track and waypoint recording?", " Tracks and Waypoints", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) == DialogResult.No)
 				{
 					return "";
 				}
@@ -210,7 +206,6 @@ namespace Telnorel
 		{
 			string serverUrl = "";
 			string imageTag = "";
-			string answer = "";
 			string xresult = "";
 			string description = "";
 			string fileName = "";
@@ -225,9 +220,7 @@ namespace Telnorel
 				
 				if (File.Exists(System.IO.Path.Combine(b4pdir, fileName)).ToString(cul).ToLower(cul) == "true")
 				{
-					answer = ((int) MessageBox.Show("File exists. Overwrite?", " KML", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)).ToString(cul);
-					
-					if (CompareEqual(answer, "7"))
+					if (MessageBox.Show("File exists. Overwrite?", " KML", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) == DialogResult.No)
 					{
 						return "";
 					}

@@ -265,7 +265,7 @@ namespace Telnorel
 				dateFormat = "dd/mm/yyyy".ToLower(cul).Replace("m", "M");
 				this._readimages();
 				var_raw = "0";
-				_frmwaypoint.line(_frmwaypoint.graphics, 0, 0, 240, 100, Color.FromArgb(-16777216), true, true);
+				_frmwaypoint.line(_frmwaypoint.graphics, 0, 0, 240, 100, Color.Black, true, true);
 				this._drawcounter("0");
 				_txtwptname.Height = 20;
 				_frmgps.show();
@@ -371,8 +371,6 @@ namespace Telnorel
 		
 		private string _buttfiledelete_click()
 		{
-			string var_bufans = "";
-
 			try{
 				// ------------------------------------------------ if1
 				if( !( _lstfiles.SelectedIndex >= 0 ) )
@@ -380,10 +378,8 @@ namespace Telnorel
 					// ------------------------------------------------
 					return "";
 				}
-				// YesNo returns DialogResult.No, whose integer value 7 is tested below to cancel.
-				var_bufans = ((int)MessageBox.Show("Delete " + Path.GetFileName(var_curfile) + "?", " File Manager", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)).ToString(cul);
 				// ------------------------------------------------ if1
-				if( this.CompareEqual( var_bufans, "7" ) )
+				if( MessageBox.Show("Delete " + Path.GetFileName(var_curfile) + "?", " File Manager", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) == DialogResult.No )
 				{
 					// ------------------------------------------------
 					return "";
@@ -419,7 +415,7 @@ namespace Telnorel
 		{
 			try{
 				// Clears the image area to black before the new phase image is drawn on top.
-				_frmmoon.line(_frmmoon.graphics, 0, 20, 240, 130, Color.FromArgb(-16777216), true, true);
+				_frmmoon.line(_frmmoon.graphics, 0, 20, 240, 130, Color.Black, true, true);
 				// The phase value is floored to an index into _ilphase; a value outside its range
 				// throws and is reported by ShowError.
 				_frmmoon.drawImage(_frmmoon.graphics, this.Other.GetBitmapFromString((string)_ilphase[(int) System.Math.Floor(var_x==""?0:double.Parse(var_x, cul)) ]), 120, 25, 220, 125);
