@@ -44,7 +44,7 @@ namespace Telnorel {
 				}
 				System.Windows.Forms.Cursor.Current = bool.Parse("true".ToLower(cul)) ? System.Windows.Forms.Cursors.WaitCursor : System.Windows.Forms.Cursors.Default;
 				_panwealoc.Visible = bool.Parse("false".ToLower(cul));
-				var_loctext = (string)_txtwealocation.Text;
+				var_loctext = _txtwealocation.Text;
 				// Numeric input is treated as a station number under /global/stations/. Any other
 				// text has its spaces replaced with underscores under /US/. For example, "New
 				// York" becomes "/US/New_York.html".
@@ -112,25 +112,25 @@ namespace Telnorel {
 					}
 				}
 
-				var_ggb = (string)(var_geo_lat);
-				var_ggl = (string)(var_geo_lon);
-				var_ggh = (string)(var_geo_alt);
+				var_ggb = var_geo_lat;
+				var_ggl = var_geo_lon;
+				var_ggh = var_geo_alt;
 				// The start coordinates go through _tokyo2wgs84 when the Tokyo option is checked.
 				if(_chktokyo.Checked.ToString(cul).ToLower(cul) == "true") {
 					_tokyo2wgs84(var_ggl, var_ggb);
 				}
 				_drawcounter("0");
-				_labmark.Left = (int)((double)_buttwptactivate.Left);
+				_labmark.Left = _buttwptactivate.Left;
 				_frmwaypoint.Refresh();
-				var_wpt = (string)("0");
-				var_b = (string)(var_b + "<?xml version=" + '"'.ToString(cul) + "1.0" + '"'.ToString(cul) + " encoding=" + '"'.ToString(cul) + "UTF-8" + '"'.ToString(cul) + " standalone=" + '"'.ToString(cul) + "no" + '"'.ToString(cul) + " ?>" + "\r\n");
-				var_b = (string)(var_b + "<gpx xmlns=" + '"'.ToString(cul) + "http://www.topografix.com/GPX/1/1" + '"'.ToString(cul) + " creator=" + '"'.ToString(cul) + "Chikyu5" + '"'.ToString(cul) + " version=" + '"'.ToString(cul) + "1.00" + '"'.ToString(cul) + " xmlns:xsi=" + '"'.ToString(cul) + "http://www.w3.org/2001/XMLSchema-instance" + '"'.ToString(cul) + " xsi:schemaLocation=" + '"'.ToString(cul) + "http://www.topografix.com/GPX/1/1 http://www.topografix.com/GPX/1/1/gpx.xsd" + '"'.ToString(cul) + ">" + "\r\n");
-				var_b = (string)(var_b + "<metadata>" + "\r\n");
-				var_b = (string)(var_b + "  <time>" + _gps2date(_gps.UTCDate) + "T" + _gps2time(_gps.UTCTime) + "Z</time>" + "\r\n");
-				var_b = (string)(var_b + "</metadata>" + "\r\n");
-				var_b = (string)(var_b + "<trk>" + "\r\n");
-				var_b = (string)(var_b + "  <name>" + System.Security.SecurityElement.Escape(_txtwptname.Text) + "</name>" + "\r\n");
-				var_b = (string)(var_b + "    <trkseg>");
+				var_wpt = "0";
+				var_b = var_b + "<?xml version=" + '"'.ToString(cul) + "1.0" + '"'.ToString(cul) + " encoding=" + '"'.ToString(cul) + "UTF-8" + '"'.ToString(cul) + " standalone=" + '"'.ToString(cul) + "no" + '"'.ToString(cul) + " ?>" + "\r\n";
+				var_b = var_b + "<gpx xmlns=" + '"'.ToString(cul) + "http://www.topografix.com/GPX/1/1" + '"'.ToString(cul) + " creator=" + '"'.ToString(cul) + "Chikyu5" + '"'.ToString(cul) + " version=" + '"'.ToString(cul) + "1.00" + '"'.ToString(cul) + " xmlns:xsi=" + '"'.ToString(cul) + "http://www.w3.org/2001/XMLSchema-instance" + '"'.ToString(cul) + " xsi:schemaLocation=" + '"'.ToString(cul) + "http://www.topografix.com/GPX/1/1 http://www.topografix.com/GPX/1/1/gpx.xsd" + '"'.ToString(cul) + ">" + "\r\n";
+				var_b = var_b + "<metadata>" + "\r\n";
+				var_b = var_b + "  <time>" + _gps2date(_gps.UTCDate) + "T" + _gps2time(_gps.UTCTime) + "Z</time>" + "\r\n";
+				var_b = var_b + "</metadata>" + "\r\n";
+				var_b = var_b + "<trk>" + "\r\n";
+				var_b = var_b + "  <name>" + System.Security.SecurityElement.Escape(_txtwptname.Text) + "</name>" + "\r\n";
+				var_b = var_b + "    <trkseg>";
 				// The headers are written with append set to false, which truncates any earlier
 				// file. Each writer is closed and removed right away because the same keys are
 				// added again below in append mode. Adding a key that is still present would
@@ -143,16 +143,16 @@ namespace Telnorel {
 					System.GC.Collect();
 				}
 
-				var_b = (string)("<?xml version=" + '"'.ToString(cul) + "1.0" + '"'.ToString(cul) + "?>" + "\r\n");
-				var_b = (string)(var_b + "<gpx version=" + '"'.ToString(cul) + "1.1" + '"'.ToString(cul) + "");
-				var_b = (string)(var_b + " creator=" + '"'.ToString(cul) + "Chikyu5" + '"'.ToString(cul) + ">" + "\r\n");
-				var_b = (string)(var_b + "  <time>" + _gps2date(_gps.UTCDate) + "T" + _gps2time(_gps.UTCTime) + "Z</time>" + "\r\n");
-				var_b = (string)(var_b + "  <wpt lat=" + '"'.ToString(cul) + var_ggb + '"'.ToString(cul) + " lon=" + '"'.ToString(cul) + var_ggl + '"'.ToString(cul) + ">" + "\r\n");
-				var_b = (string)(var_b + "    <ele>" + var_ggh + "</ele>" + "\r\n");
-				var_b = (string)(var_b + "    <time>" + _gps2date(_gps.UTCDate) + "T" + _gps2time(_gps.UTCTime) + "Z</time>" + "\r\n");
-				var_b = (string)(var_b + "    <name>Start</name>" + "\r\n");
-				var_b = (string)(var_b + "    <sym>http://www.icons.example/gooicons/start.png</sym>" + "\r\n");
-				var_b = (string)(var_b + "  </wpt>");
+				var_b = "<?xml version=" + '"'.ToString(cul) + "1.0" + '"'.ToString(cul) + "?>" + "\r\n";
+				var_b = var_b + "<gpx version=" + '"'.ToString(cul) + "1.1" + '"'.ToString(cul) + "";
+				var_b = var_b + " creator=" + '"'.ToString(cul) + "Chikyu5" + '"'.ToString(cul) + ">" + "\r\n";
+				var_b = var_b + "  <time>" + _gps2date(_gps.UTCDate) + "T" + _gps2time(_gps.UTCTime) + "Z</time>" + "\r\n";
+				var_b = var_b + "  <wpt lat=" + '"'.ToString(cul) + var_ggb + '"'.ToString(cul) + " lon=" + '"'.ToString(cul) + var_ggl + '"'.ToString(cul) + ">" + "\r\n";
+				var_b = var_b + "    <ele>" + var_ggh + "</ele>" + "\r\n";
+				var_b = var_b + "    <time>" + _gps2date(_gps.UTCDate) + "T" + _gps2time(_gps.UTCTime) + "Z</time>" + "\r\n";
+				var_b = var_b + "    <name>Start</name>" + "\r\n";
+				var_b = var_b + "    <sym>http://www.icons.example/gooicons/start.png</sym>" + "\r\n";
+				var_b = var_b + "  </wpt>";
 				htStreams.Add("c3", new CStreamWriter(Path.Combine(b4pdir, "tracks\\wpt\\waypoint-" + _txtwptname.Text + ".gpx"), false, System.Text.Encoding.UTF8));
 				((StreamWriter)htStreams["c3"]).WriteLine(var_b);
 				if(htStreams.Contains("c3")) {
@@ -180,16 +180,16 @@ namespace Telnorel {
 				htStreams.Add("c3", new CStreamWriter(Path.Combine(b4pdir, "tracks\\wpt\\waypoint-" + _txtwptname.Text + ".gpx"), true, System.Text.Encoding.UTF8));
 				htStreams.Add("c2", new CStreamWriter(Path.Combine(b4pdir, "tracks\\csv\\" + _txtwptname.Text + ".csv"), true, System.Text.Encoding.UTF8));
 				htStreams.Add("c4", new CStreamWriter(Path.Combine(b4pdir, "tracks\\trk\\track-" + _txtwptname.Text + ".gpx"), true, System.Text.Encoding.UTF8));
-				var_wpt_lon = (string)(var_new_lon);
-				var_wpt_lat = (string)(var_new_lat);
-				var_samples = (string)("0");
+				var_wpt_lon = var_new_lon;
+				var_wpt_lat = var_new_lat;
+				var_samples = "0";
 				// The combo entry is in minutes. For example, 0.5 gives 0.5 × 60000 = 30000 ms.
-				_timer2.Interval = (int)(System.Convert.ToDouble(_cmbwptinterval.Items[(int)((double)_cmbwptinterval.SelectedIndex)].ToString(), cul) * 60000d);
+				_timer2.Interval = (int)(System.Convert.ToDouble(_cmbwptinterval.Items[_cmbwptinterval.SelectedIndex].ToString(), cul) * 60000d);
 				_timer2.Enabled = bool.Parse("true".ToLower(cul));
 				// One tick runs immediately, so the first point is recorded without waiting a full
 				// interval.
 				_timer2_tick();
-				var_tracking = (string)("true");
+				var_tracking = "true";
 				_labtrack.Text = "Tracking activated. Press [Pause] to temporarily halt or [Stop] to finish.";
 				return "";
 			}
@@ -204,7 +204,7 @@ namespace Telnorel {
 		/// </summary>
 		private string _hrs(string var_x) {
 			try {
-				return ((var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) - System.Math.Floor((double)((var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) / 24d)) * 24d).ToString(cul);
+				return ((var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) - System.Math.Floor((var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) / 24d) * 24d).ToString(cul);
 			}
 			catch(Exception __ex) {
 				ShowError(__ex, "_hrs");
@@ -215,10 +215,10 @@ namespace Telnorel {
 			try {
 				_timerlightning.Enabled = bool.Parse("false".ToLower(cul));
 				// var_df divided by var_sos and then by 1000, rounded to 2 decimals.
-				_imgbutttime.Text = (string)(System.Convert.ToString(System.Math.Round((var_df == "" ? 0d : System.Convert.ToDouble(var_df, cul)) / (var_sos == "" ? 0d : System.Convert.ToDouble(var_sos, cul)) / 1000d,2), cul) + " sec");
+				_imgbutttime.Text = System.Convert.ToString(System.Math.Round((var_df == "" ? 0d : System.Convert.ToDouble(var_df, cul)) / (var_sos == "" ? 0d : System.Convert.ToDouble(var_sos, cul)) / 1000d,2), cul) + " sec";
 				// 3.281 feet per metre, rounded to a whole number. For example, 1000 m gives 3281
 				// ft.
-				_imgbuttres.Text = (string)("Distance: " + var_df + " meters, " + System.Convert.ToString(System.Math.Round((var_df == "" ? 0d : System.Convert.ToDouble(var_df, cul)) * 3.281,0), cul) + " feet");
+				_imgbuttres.Text = "Distance: " + var_df + " meters, " + System.Convert.ToString(System.Math.Round((var_df == "" ? 0d : System.Convert.ToDouble(var_df, cul)) * 3.281,0), cul) + " feet";
 				Other.Sound(Path.Combine(b4pdir, b4pdir + "\\thunder.wav"));
 				_buttlightstart.Enabled = bool.Parse("true".ToLower(cul));
 				_buttlightstop.Enabled = bool.Parse("false".ToLower(cul));
@@ -271,8 +271,8 @@ namespace Telnorel {
 				Other.FileSearch("_alfiles", _aldirs[(int)(var_index == "" ? 0d : System.Convert.ToDouble(var_index, cul))].ToString(), "*").ToString(cul);
 				_alfiles.Sort(Other.GetComparer(1));
 				var_x = "0";
-				double	__last = (double)(_alfiles.Count - 1d), __pos = System.Convert.ToDouble(var_x, cul);
-				for(__pos=(double)(__pos);__pos<=__last;__pos++,var_x=__pos.ToString(cul)) {
+				double	__last = _alfiles.Count - 1d, __pos = System.Convert.ToDouble(var_x, cul);
+				for(;__pos<=__last;__pos++,var_x=__pos.ToString(cul)) {
 					_lstfiles.Items.Add(Path.GetFileName(_alfiles[(int)(System.Convert.ToDouble(var_x, cul))].ToString()));
 				}
 				// The first file is selected only when at least one was found.
@@ -296,36 +296,36 @@ namespace Telnorel {
 				// Worked example: 2451545.0 gives i = 2451545, x = 15, d = 2451558, y = 6715, o =
 				// 14. That yields month 1, year 2000, day 1 and a fraction of 0.5, which is 12
 				// hours.
-				var_n = (string)(System.Convert.ToString((var_jdt == "" ? 0d : System.Convert.ToDouble(var_jdt, cul)) + 5.000000000000000E-01d, cul));
-				var_i = (string)(System.Convert.ToString(System.Math.Floor((double)(var_n == "" ? 0d : System.Convert.ToDouble(var_n, cul))), cul));
-				var_m = (string)(System.Convert.ToString((var_n == "" ? 0d : System.Convert.ToDouble(var_n, cul)) - (var_i == "" ? 0d : System.Convert.ToDouble(var_i, cul)), cul));
+				var_n = System.Convert.ToString((var_jdt == "" ? 0d : System.Convert.ToDouble(var_jdt, cul)) + 5.000000000000000E-01d, cul);
+				var_i = System.Convert.ToString(System.Math.Floor(var_n == "" ? 0d : System.Convert.ToDouble(var_n, cul)), cul);
+				var_m = System.Convert.ToString((var_n == "" ? 0d : System.Convert.ToDouble(var_n, cul)) - (var_i == "" ? 0d : System.Convert.ToDouble(var_i, cul)), cul);
 				// Day numbers from 2299161 upward get the century correction. Smaller ones are
 				// used as they are.
 				if((var_i == "" ? 0d : System.Convert.ToDouble(var_i, cul)) >= 2.299161E+06d) {
-					var_x = (string)(System.Convert.ToString(System.Math.Floor((double)(((var_i == "" ? 0d : System.Convert.ToDouble(var_i, cul)) - 1.867216250000000E+06d) / 36524.25d)), cul));
-					var_d = (string)(System.Convert.ToString((var_i == "" ? 0d : System.Convert.ToDouble(var_i, cul)) + 1d + (var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) - System.Math.Floor((double)((var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) / 4d)), cul));
+					var_x = System.Convert.ToString(System.Math.Floor(((var_i == "" ? 0d : System.Convert.ToDouble(var_i, cul)) - 1.867216250000000E+06d) / 36524.25d), cul);
+					var_d = System.Convert.ToString((var_i == "" ? 0d : System.Convert.ToDouble(var_i, cul)) + 1d + (var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) - System.Math.Floor((var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) / 4d), cul);
 				}
 				if((var_i == "" ? 0d : System.Convert.ToDouble(var_i, cul)) < 2.299161E+06d) {
-					var_d = (string)(var_i);
+					var_d = var_i;
 				}
-				var_y2 = (string)(System.Convert.ToString((var_d == "" ? 0d : System.Convert.ToDouble(var_d, cul)) + 1.524000000000000E+03d, cul));
-				var_y = (string)(System.Convert.ToString(System.Math.Floor((double)(((var_y2 == "" ? 0d : System.Convert.ToDouble(var_y2, cul)) - 1.221000000000000E+02d) / 3.652500000000000E+02d)), cul));
-				var_h = (string)(System.Convert.ToString(System.Math.Floor((double)(3.652500000000000E+02d * (var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)))), cul));
-				var_o = (string)(System.Convert.ToString(System.Math.Floor((double)(((var_y2 == "" ? 0d : System.Convert.ToDouble(var_y2, cul)) - (var_h == "" ? 0d : System.Convert.ToDouble(var_h, cul))) / 3.060010000000000E+01d)), cul));
-				var_dd = (string)(System.Convert.ToString((var_y2 == "" ? 0d : System.Convert.ToDouble(var_y2, cul)) - (var_h == "" ? 0d : System.Convert.ToDouble(var_h, cul)) - System.Math.Floor((double)(3.060010000000000E+01d * (var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)))) + (var_m == "" ? 0d : System.Convert.ToDouble(var_m, cul)), cul));
+				var_y2 = System.Convert.ToString((var_d == "" ? 0d : System.Convert.ToDouble(var_d, cul)) + 1.524000000000000E+03d, cul);
+				var_y = System.Convert.ToString(System.Math.Floor(((var_y2 == "" ? 0d : System.Convert.ToDouble(var_y2, cul)) - 1.221000000000000E+02d) / 3.652500000000000E+02d), cul);
+				var_h = System.Convert.ToString(System.Math.Floor(3.652500000000000E+02d * (var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul))), cul);
+				var_o = System.Convert.ToString(System.Math.Floor(((var_y2 == "" ? 0d : System.Convert.ToDouble(var_y2, cul)) - (var_h == "" ? 0d : System.Convert.ToDouble(var_h, cul))) / 3.060010000000000E+01d), cul);
+				var_dd = System.Convert.ToString((var_y2 == "" ? 0d : System.Convert.ToDouble(var_y2, cul)) - (var_h == "" ? 0d : System.Convert.ToDouble(var_h, cul)) - System.Math.Floor(3.060010000000000E+01d * (var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul))) + (var_m == "" ? 0d : System.Convert.ToDouble(var_m, cul)), cul);
 				// When o is 13 or less the month is o - 1 and the year is y - 4716. Above 13 the
 				// month is o - 13 and the year is y - 4715.
 				if((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) <= 1.300000000000000E+01d) {
-					var_month = (string)(System.Convert.ToString((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) - 1d, cul));
-					var_year = (string)(System.Convert.ToString((var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)) - 4.716000000000000E+03d, cul));
+					var_month = System.Convert.ToString((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) - 1d, cul);
+					var_year = System.Convert.ToString((var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)) - 4.716000000000000E+03d, cul);
 				}
 				if((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) > 1.300000000000000E+01d) {
-					var_month = (string)(System.Convert.ToString((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) - 13d, cul));
-					var_year = (string)(System.Convert.ToString((var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)) - 4.715000000000000E+03d, cul));
+					var_month = System.Convert.ToString((var_o == "" ? 0d : System.Convert.ToDouble(var_o, cul)) - 13d, cul);
+					var_year = System.Convert.ToString((var_y == "" ? 0d : System.Convert.ToDouble(var_y, cul)) - 4.715000000000000E+03d, cul);
 				}
-				var_day = (string)(System.Convert.ToString(System.Math.Floor((double)(var_dd == "" ? 0d : System.Convert.ToDouble(var_dd, cul))), cul));
+				var_day = System.Convert.ToString(System.Math.Floor(var_dd == "" ? 0d : System.Convert.ToDouble(var_dd, cul)), cul);
 				// The remaining day fraction is converted to hours for _hours2hhmm.
-				var_dd = (string)(System.Convert.ToString(((var_dd == "" ? 0d : System.Convert.ToDouble(var_dd, cul)) - (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))) * 24d, cul));
+				var_dd = System.Convert.ToString(((var_dd == "" ? 0d : System.Convert.ToDouble(var_dd, cul)) - (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))) * 24d, cul);
 
 				
 				// Mode "0" returns year/MM/DD, "1" adds " - " and the time, "2" returns MM/DD, and
@@ -360,10 +360,10 @@ namespace Telnorel {
 		/// </summary>
 		private string _fillgpsarrays() {
 			try {
-				((string[])var_posfix)[0] = "NO FIX";
-				((string[])var_posfix)[1] = "GPS SPS";
-				((string[])var_posfix)[2] = "DGPS SPS";
-				((string[])var_posfix)[3] = "DGPS PPS";
+				var_posfix[0] = "NO FIX";
+				var_posfix[1] = "GPS SPS";
+				var_posfix[2] = "DGPS SPS";
+				var_posfix[3] = "DGPS PPS";
 				return "";
 			}
 			catch(Exception __ex) {
@@ -376,7 +376,7 @@ namespace Telnorel {
 				_mnumetric.Checked = bool.Parse("false".ToLower(cul));
 				_mnuimperial.Checked = bool.Parse("true".ToLower(cul));
 				// "1" marks imperial units.
-				var_metric = (string)("1");
+				var_metric = "1";
 				return "";
 			}
 			catch(Exception __ex) {
@@ -402,9 +402,9 @@ namespace Telnorel {
 				_tblwea.dataTable.DefaultView.Sort = _tblwea.TableStyles[0].GridColumnStyles[0].MappingName + " ASC";
 				_cmbweather.Items.Clear();
 				var_x = "0";
-				double	__last = (double)(_tblwea.dataTable.DefaultView.Count - 1d), __pos = System.Convert.ToDouble(var_x, cul);
-				for(__pos=(double)(__pos);__pos<=__last;__pos++,var_x=__pos.ToString(cul)) {
-					_cmbweather.Items.Add((string)_tblwea.GetCell(_tblwea.TableStyles[0].GridColumnStyles[0].MappingName, (int)(System.Convert.ToDouble(var_x, cul)), true));
+				double	__last = _tblwea.dataTable.DefaultView.Count - 1d, __pos = System.Convert.ToDouble(var_x, cul);
+				for(;__pos<=__last;__pos++,var_x=__pos.ToString(cul)) {
+					_cmbweather.Items.Add(_tblwea.GetCell(_tblwea.TableStyles[0].GridColumnStyles[0].MappingName, (int)(System.Convert.ToDouble(var_x, cul)), true));
 				}
 				if(_cmbweather.Items.Count > 0) _cmbweather.SelectedIndex = 0;
 				_tblwea.SaveCSV("weather.csv", ","[0], bool.Parse("false".ToLower(cul)));
@@ -422,7 +422,7 @@ namespace Telnorel {
 		private string _angdist(string var_gl0, string var_gb0, string var_gl1, string var_gb1) {
 			string var_x = "";
 			try {
-				var_x = (string)(System.Convert.ToString(System.Math.Sin(var_gb0 == "" ? 0d : System.Convert.ToDouble(var_gb0, cul)) * System.Math.Sin(var_gb1 == "" ? 0d : System.Convert.ToDouble(var_gb1, cul)) + System.Math.Cos(var_gb0 == "" ? 0d : System.Convert.ToDouble(var_gb0, cul)) * System.Math.Cos(var_gb1 == "" ? 0d : System.Convert.ToDouble(var_gb1, cul)) * System.Math.Cos((var_gl1 == "" ? 0d : System.Convert.ToDouble(var_gl1, cul)) - (var_gl0 == "" ? 0d : System.Convert.ToDouble(var_gl0, cul))), cul));
+				var_x = System.Convert.ToString(System.Math.Sin(var_gb0 == "" ? 0d : System.Convert.ToDouble(var_gb0, cul)) * System.Math.Sin(var_gb1 == "" ? 0d : System.Convert.ToDouble(var_gb1, cul)) + System.Math.Cos(var_gb0 == "" ? 0d : System.Convert.ToDouble(var_gb0, cul)) * System.Math.Cos(var_gb1 == "" ? 0d : System.Convert.ToDouble(var_gb1, cul)) * System.Math.Cos((var_gl1 == "" ? 0d : System.Convert.ToDouble(var_gl1, cul)) - (var_gl0 == "" ? 0d : System.Convert.ToDouble(var_gl0, cul))), cul);
 					// The cosine must lie strictly between -1 and 1 for Acos. Identical points
 					// give exactly 1, and rounding can push the value past the bound. Both cases
 					// return "0".
@@ -430,11 +430,11 @@ namespace Telnorel {
 					// The angle is scaled by var_rad and then turned into an arc length. It is
 					// multiplied by var_pi2 and the 6378137 m radius, divided by 360, and floored
 					// to whole metres.
-					var_x = (string)(System.Convert.ToString(System.Math.Acos(var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) * (var_rad == "" ? 0d : System.Convert.ToDouble(var_rad, cul)), cul));
-					var_x = (string)(System.Convert.ToString(System.Math.Floor((double)((var_pi2 == "" ? 0d : System.Convert.ToDouble(var_pi2, cul)) * 6.378137000000000E+06d * (var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) / 3.600000000000000E+02d)), cul));
+					var_x = System.Convert.ToString(System.Math.Acos(var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) * (var_rad == "" ? 0d : System.Convert.ToDouble(var_rad, cul)), cul);
+					var_x = System.Convert.ToString(System.Math.Floor((var_pi2 == "" ? 0d : System.Convert.ToDouble(var_pi2, cul)) * 6.378137000000000E+06d * (var_x == "" ? 0d : System.Convert.ToDouble(var_x, cul)) / 3.600000000000000E+02d), cul);
 				}
 					else {
-					var_x = (string)("0");
+					var_x = "0";
 				}
 				return var_x;
 			}

@@ -167,7 +167,7 @@ namespace Telnorel
 				var_pos = (var_row == ""?0:double.Parse(var_row, cul));
 				while( var_pos <= var_last )
 				{
-					_cmbweather.Items.Add((string)_tblwea.GetCell(_tblwea.TableStyles[0].GridColumnStyles[0].MappingName, (int)(var_row == ""?0:double.Parse(var_row, cul)), true));
+					_cmbweather.Items.Add(_tblwea.GetCell(_tblwea.TableStyles[0].GridColumnStyles[0].MappingName, (int)(var_row == ""?0:double.Parse(var_row, cul)), true));
 					var_row = (var_pos = var_pos + 1.0).ToString(cul);
 				}
 				// ------------------------------------------------
@@ -345,7 +345,7 @@ namespace Telnorel
 		{
 			try{
 				// ------------------------------------------------
-				_labmark.Left = (int)_buttwptpause.Left;
+				_labmark.Left = _buttwptpause.Left;
 				if (_timer2.Enabled.ToString(cul).ToLower(cul) == "true" )
 				{
 					_timer2.Enabled = bool.Parse("false".ToLower(cul));
@@ -438,13 +438,13 @@ namespace Telnorel
 				}
 				if( cPPC == "true" )
 				{
-					this.Other.Shell("\\ipaq file store\\GoogleMaps\\GoogleMaps.exe", _alfiles[(int) _lstfiles.SelectedIndex].ToString());
+					this.Other.Shell("\\ipaq file store\\GoogleMaps\\GoogleMaps.exe", _alfiles[_lstfiles.SelectedIndex].ToString());
 				}
 				else
 				{
 					// The desktop path quotes the file name so paths with spaces reach Google
 					// Earth as one argument; the handheld call passes it unquoted.
-					this.Other.Shell("c:\\program files\\google\\google earth\\googleearth.exe", '\"'.ToString(cul) + _alfiles[(int) _lstfiles.SelectedIndex].ToString() + '\"'.ToString(cul));
+					this.Other.Shell("c:\\program files\\google\\google earth\\googleearth.exe", '\"'.ToString(cul) + _alfiles[_lstfiles.SelectedIndex].ToString() + '\"'.ToString(cul));
 				}
 				// ------------------------------------------------
 				return "";
