@@ -11,7 +11,6 @@ using DecodeGPS;
 using LibDesktop;
 using dzHWdesktop;
 using HTTP;
-using Telnorel.Math;
 using Telnorel.Common;
 using Telnorel.EnhancedControls;
 

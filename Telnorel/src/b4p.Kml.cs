@@ -23,13 +23,13 @@ namespace Telnorel
 			try
 			{
 				// The x, y, z components are built from string fields parsed with cul, and an
-				// empty field counts as 0. All angles go straight into System.Math.Sin/Cos, so they must
+				// empty field counts as 0. All angles go straight into Math.Sin/Cos, so they must
 				// already be in radians.
-				compX = (-System.Math.Cos(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * System.Math.Sin((var_sl == "" ? 0.0 : double.Parse(var_sl, cul)) - (var_r == "" ? 0.0 : double.Parse(var_r, cul)))).ToString(cul);
+				compX = (-Math.Cos(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * Math.Sin((var_sl == "" ? 0.0 : double.Parse(var_sl, cul)) - (var_r == "" ? 0.0 : double.Parse(var_r, cul)))).ToString(cul);
 				
-				compY = ((System.Math.Sin(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * System.Math.Cos(var_gb == "" ? 0.0 : double.Parse(var_gb, cul)) - System.Math.Cos(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * System.Math.Cos((var_sl == "" ? 0.0 : double.Parse(var_sl, cul)) - (var_r == "" ? 0.0 : double.Parse(var_r, cul))) * System.Math.Sin(var_gb == "" ? 0.0 : double.Parse(var_gb, cul)))).ToString(cul);
+				compY = ((Math.Sin(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * Math.Cos(var_gb == "" ? 0.0 : double.Parse(var_gb, cul)) - Math.Cos(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * Math.Cos((var_sl == "" ? 0.0 : double.Parse(var_sl, cul)) - (var_r == "" ? 0.0 : double.Parse(var_r, cul))) * Math.Sin(var_gb == "" ? 0.0 : double.Parse(var_gb, cul)))).ToString(cul);
 				
-				compZ = ((System.Math.Sin(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * System.Math.Sin(var_gb == "" ? 0.0 : double.Parse(var_gb, cul)) + System.Math.Cos(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * System.Math.Cos((var_sl == "" ? 0.0 : double.Parse(var_sl, cul)) - (var_r == "" ? 0.0 : double.Parse(var_r, cul))) * System.Math.Cos(var_gb == "" ? 0.0 : double.Parse(var_gb, cul)))).ToString(cul);
+				compZ = ((Math.Sin(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * Math.Sin(var_gb == "" ? 0.0 : double.Parse(var_gb, cul)) + Math.Cos(var_d == "" ? 0.0 : double.Parse(var_d, cul)) * Math.Cos((var_sl == "" ? 0.0 : double.Parse(var_sl, cul)) - (var_r == "" ? 0.0 : double.Parse(var_r, cul))) * Math.Cos(var_gb == "" ? 0.0 : double.Parse(var_gb, cul)))).ToString(cul);
 				
 				// The azimuth comes from _atnq on the x and y strings; only the elevation is
 				// computed here.
@@ -37,8 +37,8 @@ namespace Telnorel
 				
 				// Elevation is atan(z / sqrt(x² + y²)) and lies between -π/2 and π/2. Example:
 				// var_d = 0, var_gb = 0 and var_sl equal to var_r give x = 0, y = 0, z = 1. The
-				// division then yields +Infinity and System.Math.Atan returns π/2, straight overhead.
-				var_ho = (System.Math.Atan((compZ == "" ? 0.0 : double.Parse(compZ, cul)) / System.Math.Sqrt((compX == "" ? 0.0 : double.Parse(compX, cul)) * (compX == "" ? 0.0 : double.Parse(compX, cul)) + (compY == "" ? 0.0 : double.Parse(compY, cul)) * (compY == "" ? 0.0 : double.Parse(compY, cul))))).ToString(cul);
+				// division then yields +Infinity and Math.Atan returns π/2, straight overhead.
+				var_ho = (Math.Atan((compZ == "" ? 0.0 : double.Parse(compZ, cul)) / Math.Sqrt((compX == "" ? 0.0 : double.Parse(compX, cul)) * (compX == "" ? 0.0 : double.Parse(compX, cul)) + (compY == "" ? 0.0 : double.Parse(compY, cul)) * (compY == "" ? 0.0 : double.Parse(compY, cul))))).ToString(cul);
 				
 				return "";
 			}
