@@ -290,7 +290,7 @@ namespace Telnorel {
 		/// midnight. var_i is the whole day and var_m is the fraction of a day.
 		/// </summary>
 		private string _jddatetime(string var_jdt, string var_modus) {
-			string var_y="", var_fmt="", var_y2="", var_x="", var_d="", var_m="", var_o="", var_month="", var_h="", var_day="", var_year="", var_i="", var_dd="";
+			string var_y="", var_y2="", var_x="", var_d="", var_m="", var_o="", var_month="", var_h="", var_day="", var_year="", var_i="", var_dd="";
 			try {
 				// Worked example: 2451545.0 gives i = 2451545, x = 15, d = 2451558, y = 6715, o =
 				// 14. That yields month 1, year 2000, day 1 and a fraction of 0.5, which is 12
@@ -334,13 +334,13 @@ namespace Telnorel {
 				string __select = var_modus;
 				while(true) {
 					if(__select == "0") {
-						return var_year + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString(var_fmt, cul) : (var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul));
+						return var_year + "/" + ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString("D2", cul) + "/" + ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString("D2", cul);
 					}
 					if(__select == "1") {
-						return var_year + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString(var_fmt, cul) : (var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul)) + " - " + _hours2hhmm(var_dd);
+						return var_year + "/" + ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString("D2", cul) + "/" + ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString("D2", cul) + " - " + _hours2hhmm(var_dd);
 					}
 					if(__select == "2") {
-						return ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString(var_fmt, cul) : (var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul)).ToString(var_fmt, cul)) + "/" + ((var_fmt = "D2".ToLower(cul))[0] == 'd' ? ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString(var_fmt, cul) : (var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul)).ToString(var_fmt, cul));
+						return ((int)(var_month == "" ? 0d : System.Convert.ToDouble(var_month, cul))).ToString("D2", cul) + "/" + ((int)(var_day == "" ? 0d : System.Convert.ToDouble(var_day, cul))).ToString("D2", cul);
 					}
 					if(__select == "3") {
 						return _hours2hhmm(var_dd);
