@@ -71,8 +71,12 @@ namespace Telnorel {
 				// The request happens here, so a network failure from this line on takes the retry
 				// path.
 				_response.Value = _request.GetResponse();
-				try { var_htmltext = _response.GetString(); }
-				finally { _response.Close(); }
+				try {
+					var_htmltext = _response.GetString();
+				}
+				finally {
+					_response.Close();
+				}
 				_txtweadata.Text = _setdata(var_htmltext);
 				_imgbuttlastweather.Visible = bool.Parse("false".ToLower(cul));
 				System.Windows.Forms.Cursor.Current = bool.Parse("false".ToLower(cul)) ? System.Windows.Forms.Cursors.WaitCursor : System.Windows.Forms.Cursors.Default;
@@ -405,7 +409,9 @@ namespace Telnorel {
 				for(;__pos<=__last;__pos++,var_x=__pos.ToString(cul)) {
 					_cmbweather.Items.Add(_tblwea.GetCell(_tblwea.TableStyles[0].GridColumnStyles[0].MappingName, (int)(System.Convert.ToDouble(var_x, cul)), true));
 				}
-				if(_cmbweather.Items.Count > 0) _cmbweather.SelectedIndex = 0;
+				if(_cmbweather.Items.Count > 0) {
+					_cmbweather.SelectedIndex = 0;
+				}
 				_tblwea.SaveCSV("weather.csv", ","[0], bool.Parse("false".ToLower(cul)));
 				return "";
 			}

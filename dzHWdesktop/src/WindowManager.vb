@@ -167,8 +167,8 @@ Public Class WindowManager
 
     ''' <summary>
     ''' Names are matched without regard to case. The first match wins, and 0 means no process has
-    ''' that name. An exception from reading Handle is not caught here. The handle stays open for
-    ''' the caller once the Process object is gone.
+    ''' that name. An exception from reading Handle is not caught here.
+    ''' The handle stays open for the caller once the Process object is gone.
     ''' </summary>
     Public Function GetProcessHandle(ByVal ProcessName As String) As Integer
         Dim pArray() As Process = Process.GetProcesses
