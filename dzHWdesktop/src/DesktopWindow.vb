@@ -113,8 +113,7 @@ Public Class DesktopWindow
     ''' is no current menu item yet.
     ''' </summary>
     Public Sub AddMenuItem(ByVal Text As String)
-        Dim tmp As New System.EventHandler(AddressOf dzForm_MenuClick)
-        imenu.MenuItems.Add(Text, tmp)
+        imenu.MenuItems.Add(Text, AddressOf dzForm_MenuClick)
     End Sub
 
     Public Sub ItemMenuEnd()

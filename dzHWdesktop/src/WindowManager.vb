@@ -128,7 +128,7 @@ Public Class WindowManager
     ''' </summary>
     Private Function LoadAssembly(ByVal AssemblyName As String) As Boolean
         Try
-            Dim oAssembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(AssemblyName)
+            System.Reflection.Assembly.LoadFrom(AssemblyName)
         Catch e As Exception
             Return False
         End Try
@@ -172,7 +172,6 @@ Public Class WindowManager
     ''' </summary>
     Public Function GetProcessHandle(ByVal ProcessName As String) As Integer
         Dim pArray() As Process = Process.GetProcesses
-        Dim Process_Names(pArray.GetLength(0)) As String
         For Each Proce As Process In pArray
             If String.Compare(Proce.ProcessName, ProcessName, True) = 0 Then
                 Dim hProcess As Integer = Proce.Handle.ToInt32
@@ -313,14 +312,13 @@ Public Class WindowManager
     ''' </summary>
     Public Function GetWindowRect(ByVal hWnd As Integer) As Integer()
         Dim o() As Integer
-        Dim zz As New RECT
-        Dim dt As Integer
-        dt = dzGetWindowRect(New IntPtr(hWnd), zz)
+        Dim windowRect As New RECT
+        dzGetWindowRect(New IntPtr(hWnd), windowRect)
         ReDim o(3)
-        o(0) = zz.Left
-        o(1) = zz.Top
-        o(2) = zz.Right
-        o(3) = zz.Bottom
+        o(0) = windowRect.Left
+        o(1) = windowRect.Top
+        o(2) = windowRect.Right
+        o(3) = windowRect.Bottom
         Return o
     End Function
 
@@ -419,7 +417,6 @@ Public Class WindowManager
     End Function
 
     Public Function SoftReset() As Integer
-        Dim IOCTL_HAL_REBOOT As Integer = 0
         Return 0
 
     End Function
@@ -432,7 +429,7 @@ Public Class WindowManager
     Public Function GetACLineStatus() As Integer
         Try
             Dim cps As New PowerStatus
-            Dim dtz As Boolean = GetSystemPowerStatus(cps)
+            GetSystemPowerStatus(cps)
             Return cps.AcLineStatus
         Catch ex As Exception
             Return 0
@@ -445,7 +442,7 @@ Public Class WindowManager
     Public Function GetBatteryLifePercent() As Integer
         Try
             Dim cps As New PowerStatus
-            Dim dtz As Boolean = GetSystemPowerStatus(cps)
+            GetSystemPowerStatus(cps)
             Return cps.BatteryLifePercent
         Catch ex As Exception
             Return 0
